@@ -1,0 +1,93 @@
+Imports GTA
+Imports GTA.Native
+Imports System.Windows.Forms
+
+Public Class WPL_Graphics : Inherits Script
+
+
+    Public Sub New()
+
+    End Sub
+
+    ''' <summary>
+    ''' Draws a white checkpoint on each selected object, sized by its largest model dimension, so
+    ''' (2, 5, 3) gives 5. Only OBJ_POS is bounds-checked, so MODEL_DIMENSIONS and OBJECTS must hold
+    ''' at least as many entries.
+    ''' </summary>
+    Public Sub shadeSelected()
+
+        If SELECTED_OBJECTS.Count = 0 Then Exit Sub
+
+        For Each an As Integer In SELECTED_OBJECTS
+            If OBJ_POS.Count > an Then
+
+
+                Dim farClip As Single = MODEL_DIMENSIONS(an).Y
+                If MODEL_DIMENSIONS(an).X > farClip Then
+                    farClip = MODEL_DIMENSIONS(an).X
+                End If
+                If MODEL_DIMENSIONS(an).Z > farClip Then
+                    farClip = MODEL_DIMENSIONS(an).Z
+                End If
+
+
+                [Function].Call("DRAW_CHECKPOINT", OBJECTS(an).Position.X, OBJECTS(an).Position.Y, OBJECTS(an).Position.Z, _
+                         farClip, CType(255, Integer), CType(255, Integer), CType(255, Integer))
+
+            End If
+
+        Next
+
+    End Sub
+
+
+    Private Sub Graphics_Tick(sender As Object, e As System.EventArgs) Handles Me.Tick
+
+
+        watchMenu()
+        drawHud()
+
+        '============== Menu Draw ================
+        If EDIT_ACTIVATE And OBJECTS.Count > SELECTED Then
+
+            drawMenu()
+
+            If MENU_ON = False Then drawObjectInfo()
+        End If
+
+
+        ' The radar state is reapplied every tick, so a change to DISABLE_RADAR takes effect on
+        ' the next frame.
+        If DISABLE_RADAR Then
+            [Function].Call("DISPLAY_RADAR", False)
+        Else
+            [Function].Call("DISPLAY_RADAR", True)
+        End If
+
+        '=====================================================
+
+        watchBLOKEditing()
+
+        drawBLOKNow()
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Marks the four corners of the current block in red with radius 15, at two thirds of the
+    ''' camera height, so camera Z 90 puts the markers at 60.
+    ''' </summary>
+    Public Sub drawBLOKNow()
+        If LOADED_BLOKS.Count > BLOK_CURRENT And DRAW_CURRENT_BLOK Then 'just draw blok
+            Dim z As Single = Game.CurrentCamera.Position.Z
+            [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X1, LOADED_BLOKS(BLOK_CURRENT).Y1, z / 1.5, 15.0F, _
+                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+            [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X2, LOADED_BLOKS(BLOK_CURRENT).Y2, z / 1.5, 15.0F, _
+                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+            [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X3, LOADED_BLOKS(BLOK_CURRENT).Y3, z / 1.5, 15.0F, _
+                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+            [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X4, LOADED_BLOKS(BLOK_CURRENT).Y4, z / 1.5, 15.0F, _
+                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+        End If
+    End Sub
+End Class
