@@ -5,17 +5,26 @@ Module Common
     Public SearchOffset As Int32 = 0
     Public IntValue As Single = 0
     Public FloatValue As Single = 0
-    Public HUD As New DrawString
+    Public HUD As New DrawString With {.Text = ""}
     Public HUD2 As New DrawString
     Public viewX, viewY As Single
 
     ''' <summary>
     ''' Plays the click sound and keeps the message on screen for 5000 ms before the fade starts.
     ''' </summary>
-    Sub debugThis(ByVal strx As String, Optional ByVal str2 As String = "")
+    Sub debugThis(ByVal strx As String, Optional ByVal str2 As String = "", Optional ByVal noSound As Boolean = False)
 
-        DrawHUD.showInfo(strx, False, 5000)
+        DrawHUD.showInfo(strx, noSound, 5000)
 
+    End Sub
+
+    ''' <summary>
+    ''' The selected object's info line, drawn by WPL_HUD.drawObjectInfo.
+    ''' </summary>
+    Public MODELINFO As New DrawString
+
+    Sub printDebugMsg(ByVal msg As String)
+        Game.Console.Print(msg)
     End Sub
 
     Public Class Debugger

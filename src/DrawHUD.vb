@@ -9,7 +9,7 @@ Module DrawHUD
     Public IS_DRAW_COMPLETE As Boolean = False
     Public DECAY As Boolean = False
 
-    Sub showInfo(ByVal info As String, Optional ByVal noSound As Boolean = False, Optional ByVal Delay As Integer = 500)
+    Sub showInfo(ByVal info As String, Optional ByVal noSound As Boolean = False, Optional ByVal Delay As Integer = 500, Optional ByVal sound As String = "")
         HUD.Text = info
         ' Both colours go back to alpha 200, so a new message reappears even while the previous
         ' one is fading.
@@ -20,7 +20,7 @@ Module DrawHUD
         IS_DRAW_COMPLETE = False
         DECAY = False
         If noSound = False Then
-            playSound("HEADLAMP_SWITCH_OFF_END_WRAPPER", 2)
+            playSound(sound, 2)
         End If
 
     End Sub

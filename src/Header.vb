@@ -121,6 +121,30 @@ Module Maths
         result.Angle = angle
         Return result
     End Function
+    Public Function getObjectQuaternion(ByVal o As GTA.Object) As Quaternion
+        Dim x As New GTA.Native.Pointer(GetType(Single))
+        Dim y As New GTA.Native.Pointer(GetType(Single))
+        Dim z As New GTA.Native.Pointer(GetType(Single))
+        Dim w As New GTA.Native.Pointer(GetType(Single))
+        GTA.Native.Function.Call("GET_OBJECT_QUATERNION", o, x, y, z, w)
+        Return New Quaternion(x, y, z, w)
+    End Function
+    Public Function getObjectQuaternionNew(ByVal o As GTA.Object) As Quaternion
+        Return o.RotationQuaternion
+    End Function
+    Public Function quaternionToDegreeVector3(ByVal q As Quaternion) As Vector3
+        Return QuaternionToEuler_new(q)
+    End Function
+    ''' <summary>
+    ''' Euler angles in degrees (X pitch, Y roll, Z heading) of a rotation made of heading, then
+    ''' pitch, then roll, the order the game's rotations use.
+    ''' </summary>
+    Public Function QuaternionToEuler_new(ByVal q As Quaternion) As Vector3
+        Dim pitch As Double = Math.Asin(Math.Max(-1.0, Math.Min(1.0, 2 * (q.Y * q.Z + q.W * q.X))))
+        Dim roll As Double = Math.Atan2(-2 * (q.X * q.Z - q.W * q.Y), 1 - 2 * (q.X * q.X + q.Y * q.Y))
+        Dim heading As Double = Math.Atan2(-2 * (q.X * q.Y - q.W * q.Z), 1 - 2 * (q.X * q.X + q.Z * q.Z))
+        Return New Vector3(pitch * Rad2Deg, roll * Rad2Deg, heading * Rad2Deg)
+    End Function
     Public Class HumanAngleInfo
         Public Axis As Vector3
         Public Angle As Single

@@ -12,11 +12,11 @@ Module WPL_Cam
     Public CAM_EDIT_POS As Boolean
     Dim camPos As GTA.Vector3
     Public CAMERA_POS As Integer
-    Public ZOOM, FOV As Single
+    Public ZOOM As Single, FOV As Single = 50
     Public PLAYER_POS As GTA.Vector3
     Public MOVE_EDIT_TOGGLE As Boolean
     Public ROLL As Single
-    Public MOVE_SPEED As Single
+    Public MOVE_SPEED As Single = 1
 
 
     ''' <summary>
@@ -86,6 +86,26 @@ Module WPL_Cam
             Game.Console.Print("FOV set to : " & FOV)
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Three numeric parameters turn the editor camera to that rotation.
+    ''' </summary>
+    Public Sub setCamRotation(ByVal e As GTA.ParameterCollection)
+        If e.Count = 3 AndAlso IsNumeric(e(0)) AndAlso IsNumeric(e(1)) AndAlso IsNumeric(e(2)) Then
+            ROTATION = New Vector3(Single.Parse(e(0)), Single.Parse(e(1)), Single.Parse(e(2)))
+            If Game.Exists(WEB_CAM) Then WEB_CAM.Rotation = ROTATION
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Three numeric parameters move the editor camera by that offset.
+    ''' </summary>
+    Public Sub setCamOffset(ByVal e As GTA.ParameterCollection)
+        If e.Count = 3 AndAlso IsNumeric(e(0)) AndAlso IsNumeric(e(1)) AndAlso IsNumeric(e(2)) Then
+            OFFSET = New Vector3(Single.Parse(e(0)), Single.Parse(e(1)), Single.Parse(e(2)))
+            If Game.Exists(WEB_CAM) Then WEB_CAM.Position += OFFSET
+        End If
     End Sub
 
     Public Sub zoomx(ByVal e As GTA.ParameterCollection)

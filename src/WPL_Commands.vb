@@ -226,7 +226,7 @@ Module WPL_Commands
             ' object in place.
             THROWN = True
             If SELECTED_OBJECTS.Count > 0 Then
-                moveSelected(WPL_Object.moveType.throwOff, Game.CurrentCamera.Direction * 1.0F, Nothing)
+                moveSelected(WPL_Object.moveType.byForce, Game.CurrentCamera.Direction * 1.0F, Nothing)
             Else
                 ' The push weakens with distance from the camera. For example, a PUSH_POWER of 10
                 ' at 5 m gives 2 times the camera direction.

@@ -45,7 +45,7 @@ Public Class WPL_Graphics : Inherits Script
 
 
         watchMenu()
-        drawHud()
+        DrawHUD.drawHud()
 
         '============== Menu Draw ================
         If EDIT_ACTIVATE And OBJECTS.Count > SELECTED Then
@@ -78,7 +78,7 @@ Public Class WPL_Graphics : Inherits Script
     ''' camera height, so camera Z 90 puts the markers at 60.
     ''' </summary>
     Public Sub drawBLOKNow()
-        If LOADED_BLOKS.Count > BLOK_CURRENT And DRAW_CURRENT_BLOK Then 'just draw blok
+        If LOADED_BLOKS.Count > BLOK_CURRENT And DRAW_SPHERE Then 'just draw blok
             Dim z As Single = Game.CurrentCamera.Position.Z
             [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X1, LOADED_BLOKS(BLOK_CURRENT).Y1, z / 1.5, 15.0F, _
                      CType(255, Integer), CType(10, Integer), CType(10, Integer))

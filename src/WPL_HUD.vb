@@ -268,7 +268,7 @@ Module WPL_HUD
             MODELINFO.BackColor = Color.Black
             ' Alpha 100 of 255 makes the black background semi-transparent.
             MODELINFO.BackColor = Color.FromArgb(100, MODELINFO.BackColor.R, MODELINFO.BackColor.G, MODELINFO.BackColor.B)
-            MODELINFO.Font = Drawing.Font.ChaletLondon
+            MODELINFO.Font = GTA.Font.ChaletLondon
             MODELINFO.TextScaleWidth = screenpos.X / 3
             MODELINFO.TextScaleHeight = screenpos.Y / 3
 

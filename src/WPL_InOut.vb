@@ -50,6 +50,11 @@ Module WPL_InOut
     Public BLOK_SIGNATURE As String = ""        'this is the blok signature you are currently working in.
     Public ROOM_NAMES As Collection(Of String) = New Collection(Of String)  'what is this? I think it was for searching mlo rooms
     Public ROOM_HASHES As Collection(Of Integer) = New Collection(Of Integer)  'what is this? I think it was for searching mlo rooms
+    Public Enum WPLSections
+        Inst
+        ParkedCars
+    End Enum
+    Public SEARCH_WPL_SECTION As WPLSections = WPLSections.Inst  'the section of the placement file being edited
 
     'you can forget what rest of variables do... because they are redundant
     Public Sub setFilename(ByVal e As ParameterCollection)

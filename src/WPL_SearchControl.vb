@@ -145,6 +145,7 @@ End Class
 Module WPL_Vehicle
     Public VEHICLE_MODEL As String = "MANANA"
     Public VEHICLES As New Collection(Of Vehicle)
+    Public WPL_OUT_CARS As New Collection(Of WPL_ParkedCars.ParkedCars)
     Public VEH_POS As New Collection(Of Vector3)
     Public VEH_MODELS As New Collection(Of String)
 

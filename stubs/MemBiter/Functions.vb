@@ -1,0 +1,74 @@
+' Stand-in for the game-memory library. The game's memory is a plain empty memory here: reads
+' give what was written at that place, else 0. Hiding or showing the game's own map instances
+' (setVisibility / setCollision) records the state and prints it as a world event.
+Imports System.Collections.Generic
+Imports System.Globalization
+
+Namespace MemBiter
+
+    Public Module Functions
+        Private ReadOnly memory As New Dictionary(Of String, Object)
+        Private ReadOnly mapStates As New Dictionary(Of String, Integer)
+
+        Private Function Read(ByVal place As String) As Object
+            If memory.ContainsKey(place) Then Return memory(place)
+            Return 0
+        End Function
+
+        Public Function GetInt(ByVal offset As Integer, ByVal address As Integer) As Integer
+            Return CInt(Read(address & "+" & offset))
+        End Function
+
+        Public Function GetFloat(ByVal offset As Integer, ByVal address As Integer) As Single
+            Return CSng(Read(address & "+" & offset))
+        End Function
+
+        Public Function GetByte(ByVal offset As Integer, ByVal address As Integer) As Byte
+            Return CByte(Read(address & "+" & offset))
+        End Function
+
+        Public Sub SetFloat(ByVal offset As Integer, ByVal address As Integer, ByVal value As Single)
+            memory(address & "+" & offset) = value
+        End Sub
+
+        Public Function GetAddressOfItemInPool(ByVal pool As Integer, ByVal handle As Integer) As Integer
+            Return 0
+        End Function
+
+        Public Function getModelInfoInt(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer) As Integer
+            Return CInt(Read("model" & model & "+" & offset))
+        End Function
+
+        Public Function getModelInfoUInt(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer) As UInteger
+            Return CUInt(Read("model" & model & "+" & offset))
+        End Function
+
+        Public Function getModelInfoFloat(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer) As Single
+            Return CSng(Read("model" & model & "+" & offset))
+        End Function
+
+        Public Sub setModelInfoInt(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer, ByVal value As Integer)
+            memory("model" & model & "+" & offset) = value
+        End Sub
+
+        Public Sub setModelInfoFloat(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer, ByVal value As Single)
+            memory("model" & model & "+" & offset) = value
+        End Sub
+
+        Public Sub setVisibility(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal radius As Single, ByVal hash As Integer, ByVal state As Integer)
+            SetMapState("visibility", x, y, z, radius, hash, state)
+        End Sub
+
+        Public Sub setCollision(ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal radius As Single, ByVal hash As Integer, ByVal state As Integer)
+            SetMapState("collision", x, y, z, radius, hash, state)
+        End Sub
+
+        Private Sub SetMapState(ByVal what As String, ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal radius As Single, ByVal hash As Integer, ByVal state As Integer)
+            Dim place As String = String.Format(CultureInfo.InvariantCulture, "map {0} near ({1:0.###}, {2:0.###}, {3:0.###}) within {4:0.###}", hash, x, y, z, radius)
+            mapStates(what & " " & place) = state
+            System.Console.Out.WriteLine("world: " & place & " " & what & " " & state)
+            System.Console.Out.Flush()
+        End Sub
+    End Module
+
+End Namespace
