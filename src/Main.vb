@@ -80,7 +80,7 @@ Public Class Main
 
     Sub getShadow(ByVal args As ParameterCollection)
         If args.Count <> 2 Then Exit Sub
-        WPL_InOut.getShadowModelName(args(0), args(1))
+        Game.Console.Print(WPL_InOut.getShadowModelName(args(0), args(1)))
 
     End Sub
     Sub disablePhone()
@@ -123,7 +123,7 @@ Public Class Main
         If args(0).Trim() = "" Then Exit Sub
 
         'walks down all files from the root
-        Dim filePaths As String() = Directory.GetFiles("f:\grand theft auto iv\grand theft auto iv\pc\data\maps\" & WPL_InOut.ROOT_FOLDER, "*.ide", SearchOption.AllDirectories)
+        Dim filePaths As String() = Directory.GetFiles(Game.InstallFolder & "\pc\data\maps\" & WPL_InOut.ROOT_FOLDER, "*.ide", SearchOption.AllDirectories)
         Game.Console.Print("FOUND : " & filePaths.Length & " matches")
         For Each f As String In filePaths
             Dim lines As String() = File.ReadAllLines(f)

@@ -54,7 +54,7 @@ Public Class SearchControl
                 currentFile = 0
                 Exit Sub
             End If
-            Dim filename As String = currentFileName.Substring(currentFileName.LastIndexOf("\") + 1)
+            Dim filename As String = IO.Path.GetFileName(currentFileName)
             Dim moveName As String = filename.Substring(0, filename.LastIndexOf("."))
 
             If INIT_BLOK_DATABASE Then

@@ -34,7 +34,7 @@ Module WPL_HUD
             For Each file As String In files
                 ' Keeps the file name up to its first dot, so "generic.ide" shows as "generic".
                 ' loadItems appends ".ide" to this text to rebuild the path.
-                Dim temps As String = file.Substring(file.LastIndexOf("\") + 1)
+                Dim temps As String = IO.Path.GetFileName(file)
                 If temps.Contains(".") Then
                     temps = temps.Split("."c)(0)
                 End If
@@ -88,7 +88,7 @@ Module WPL_HUD
         For i = 0 To folders.Length - 1
 
             If folders(i).Contains("\") Then
-                Dim temps As String = folders(i).Substring(folders(i).LastIndexOf("\") + 1)
+                Dim temps As String = IO.Path.GetFileName(folders(i))
                 ' The menu never holds more than 11 rows. Depth 0 has no scroll window.
                 If menu.Count < 11 Then
                     menu.Add(New DrawString)

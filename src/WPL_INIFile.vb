@@ -84,7 +84,7 @@ Module WPL_INIFile
         UPDATE_GTADAT = settings.GetValueBool("AUTO_UPDATE_GTADAT", "GENERAL", False)
 
         SEARCH_MULTIPLE = settings.GetValueBool("SEARCH_MULTIPLE", "WPL", False)
-        SEARCH_FOLDER = settings.GetValueString("SEARCH_FOLDER", "WPL", "exported\")
+        SEARCH_FOLDER = settings.GetValueString("SEARCH_FOLDER", "WPL", "\pc\data\maps\exported\")
 
         PLAY_RADIO = settings.GetValueBool("PLAY_RADIO", "GENERAL", False)
         DICTIONARY_TEXT = settings.GetValueBool("DICTIONARY_TEXT", "GENERAL", False)

@@ -243,11 +243,7 @@ Module WPL_InOut
 
         ' An existing world.dat switches to search mode for this call and later ones. Without it,
         ' this pass builds the database.
-        If INIT_BLOK_DATABASE Then
-            If File.Exists(Game.InstallFolder & "\scripts\placement\world.dat") Then
-                INIT_BLOK_DATABASE = False
-            End If
-        End If
+        INIT_BLOK_DATABASE = Not File.Exists(Game.InstallFolder & "\scripts\placement\world.dat")
 
 
         DELAY_DELAYED_LOADING = True    'create a timer of a second to prevent new instance from grabbing too many at times
@@ -306,7 +302,9 @@ Module WPL_InOut
         'clear the current txt.txt file which contains the previous search if exists
         File.Delete(Game.InstallFolder & "\scripts\placement\txt.txt")
 
-        If SEARCH_AREA_ONLY Then
+        ' The database pass reads every placement file; later searches only those whose area holds
+        ' the camera.
+        If SEARCH_AREA_ONLY And Not INIT_BLOK_DATABASE Then
             Dim posNorm As GTAVector.GTAVector3 = New GTAVector.GTAVector3(Game.CurrentCamera.Position.X, Game.CurrentCamera.Position.Y, Game.CurrentCamera.Position.Z)
             Dim searchableplacelsit As Collection(Of String) = getPlacementsInArea(posNorm)
 
@@ -369,7 +367,7 @@ Module WPL_InOut
         inst.Clear()
 
         Dim dist As Single = 0.0F
-        Dim filenameS As String = filename.Substring(filename.LastIndexOf("\") + 1)
+        Dim filenameS As String = IO.Path.GetFileName(filename)
         ' Keeps the name without folder or extension, so "...\abc.wpl" gives "abc". A name with no
         ' "." makes Substring throw.
         Dim filenameW As String = filenameS.Substring(0, filenameS.LastIndexOf("."))
@@ -900,7 +898,7 @@ Module WPL_InOut
                         ' "\pc\data\maps\interiors\a\", keeping both outer backslashes, and the
                         ' file "b.ide".
                         sW.WriteLine(ipl_items(0) & "_FOLDER=" & ideFile.Substring(index - 1, ideFile.LastIndexOf("\") + 2 - index))
-                        sW.WriteLine(ipl_items(0) & "_FILE=" & ideFile.Substring(ideFile.LastIndexOf("\") + 1))
+                        sW.WriteLine(ipl_items(0) & "_FILE=" & IO.Path.GetFileName(ideFile))
                         ' ROOM_NAMES and ROOM_HASHES grow together and are never cleared here, so
                         ' each run adds duplicates. They must stay the same length for
                         ' MLOHashToString.

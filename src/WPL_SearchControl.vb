@@ -71,7 +71,7 @@ Public Class WPL_SearchControl
                 Return
             End If
 
-            Dim shortName As String = WPLF.Substring(WPLF.LastIndexOf("\") + 1)
+            Dim shortName As String = IO.Path.GetFileName(WPLF)
             ' The name needs a dot, or Substring throws; "C:\p\abc.wpl" gives shortName "abc.wpl"
             ' and blokName "abc".
             Dim blokName As String = shortName.Substring(0, shortName.LastIndexOf("."))
