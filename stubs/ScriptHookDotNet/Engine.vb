@@ -27,7 +27,7 @@ Namespace GTA
         Public Shared MouseMove As PointF
         Public Shared Wheel As Integer
 
-        Public Shared GameCamera As New Camera(True)
+        Public Shared GameCamera As New Camera(True) With {.Position = New Vector3(0, -4, 2)}
         Public Shared ActiveCamera As Camera
         Public Shared LocalPlayer As New Player
 

@@ -125,6 +125,9 @@ Namespace GTA
             If Not Exists Then Return
             Exists = False
             Engine.Objects.Remove(Me)
+            For Each b As Blip In Engine.Blips.FindAll(Function(x) x.Target Is Me)
+                b.Delete()
+            Next
             Engine.WorldEvent("deleted " & Model.Name & " at " & Position.ToString())
         End Sub
     End Class
@@ -132,9 +135,30 @@ Namespace GTA
     Public Class Ped
         Implements base.iHandleObject
 
+        Private _frozen As Boolean = False
+        Private _visible As Boolean = True
+
         Public Property Position As Vector3
+
         Public Property FreezePosition As Boolean
-        Public Property Visible As Boolean = True
+            Get
+                Return _frozen
+            End Get
+            Set(ByVal value As Boolean)
+                If value <> _frozen Then Engine.WorldEvent("player " & If(value, "frozen", "unfrozen"))
+                _frozen = value
+            End Set
+        End Property
+
+        Public Property Visible As Boolean
+            Get
+                Return _visible
+            End Get
+            Set(ByVal value As Boolean)
+                If value <> _visible Then Engine.WorldEvent("player " & If(value, "shown", "hidden"))
+                _visible = value
+            End Set
+        End Property
         Public ReadOnly Property CurrentVehicle As Vehicle
 
         Public Function isSittingInVehicle() As Boolean
@@ -208,8 +232,10 @@ Namespace GTA
 
     Public Class Blip
         Friend Exists As Boolean = True
+        Friend ReadOnly Target As [Object]
 
-        Friend Sub New(ByVal target As [Object])
+        Friend Sub New(ByVal blipTarget As [Object])
+            Target = blipTarget
             Engine.Blips.Add(Me)
         End Sub
 
@@ -233,9 +259,20 @@ Namespace GTA
             isGameCamera = gameCamera
         End Sub
 
+        Private _fov As Single = 45
+
         Public Property Position As Vector3
         Public Property Rotation As Vector3
-        Public Property FOV As Single = 45
+
+        Public Property FOV As Single
+            Get
+                Return _fov
+            End Get
+            Set(ByVal value As Single)
+                If value <> _fov Then Engine.WorldEvent("camera field of view " & value.ToString(Globalization.CultureInfo.InvariantCulture))
+                _fov = value
+            End Set
+        End Property
 
         Public Property Direction As Vector3
             Get
@@ -263,11 +300,14 @@ Namespace GTA
         End Property
 
         Public Sub Activate()
+            If Engine.ActiveCamera IsNot Me Then Engine.WorldEvent("scripted camera on at " & Position.ToString())
             Engine.ActiveCamera = Me
         End Sub
 
         Public Sub Deactivate()
-            If Engine.ActiveCamera Is Me Then Engine.ActiveCamera = Nothing
+            If Engine.ActiveCamera IsNot Me Then Return
+            Engine.ActiveCamera = Nothing
+            Engine.WorldEvent("scripted camera off")
         End Sub
     End Class
 
