@@ -182,25 +182,24 @@ Module WPL_Editor
 
     ''' <summary>Console obj_z: the height step of Q with the wheel.</summary>
     Public Sub setHeightOffset(ByVal e As ParameterCollection)
-        If e.Count > 0 AndAlso IsNumeric(e(0)) Then
-            HEIGHT_MOVE = Single.Parse(e(0))
-            Game.Console.Print("Height offset set to : " & HEIGHT_MOVE)
-        End If
+        setFromParameter(e, HEIGHT_MOVE, "Height offset")
     End Sub
 
     ''' <summary>Console obj_roll: the angle of one wheel step of rotation.</summary>
     Public Sub setRotationAngle(ByVal e As ParameterCollection)
-        If e.Count > 0 AndAlso IsNumeric(e(0)) Then
-            ROTATION_ANGLE = Single.Parse(e(0))
-            Game.Console.Print("Rotation angle set to : " & ROTATION_ANGLE)
-        End If
+        setFromParameter(e, ROTATION_ANGLE, "Rotation angle")
     End Sub
 
     ''' <summary>Console dist: the distance between objects placed while the button is held.</summary>
     Public Sub setPlacementDistance(ByVal e As ParameterCollection)
+        setFromParameter(e, PLACEMENT_DISTANCE, "Placement distance")
+    End Sub
+
+    ''' <summary>Like zoomx and setCamFOV: a numeric first parameter sets the value, other input leaves it.</summary>
+    Private Sub setFromParameter(ByVal e As ParameterCollection, ByRef value As Single, ByVal name As String)
         If e.Count > 0 AndAlso IsNumeric(e(0)) Then
-            PLACEMENT_DISTANCE = Single.Parse(e(0))
-            Game.Console.Print("Placement distance set to : " & PLACEMENT_DISTANCE)
+            value = Single.Parse(e(0))
+            Game.Console.Print(name & " set to : " & value)
         End If
     End Sub
 
