@@ -75,7 +75,7 @@ Module WPL_Dictionary
     Public Sub readBinary(ByVal path As String, ByVal allItems As Boolean, ByVal withSections As Boolean, ByVal index As Integer)
         Dim items As Item() = New Item() {}
         Dim sections As InfoSection() = Nothing
-        readBinary(path, If(allItems, -1, index), items, sections)
+        If allItems Or index >= 0 Then readBinary(path, If(allItems, -1, index), items, sections)
         dItems = items
     End Sub
 End Module
