@@ -105,17 +105,28 @@ Public Class FileAndSearchTests
     Public Sub FilterListsMatchingModelsForTheMenuAndShadowPrintsTheRecordsModel()
         Dim game As New HostSession()
 
-        ' draw toggles the block corner markers, drawn by a native that shows nothing here.
-        Dim output As String = game.Run("tick 1", "filter LAMP", "shadow harbour 2", "draw",
+        Dim output As String = game.Run("tick 1", "filter LAMP", "shadow harbour 2",
                                         "key F5", "tick 1", "key F4", "tick 2", "click left", "tick 2")
 
         Assert.DoesNotContain("error", output)
-        Assert.DoesNotContain("unknown command", output)
         Dim printed As String() = Lines(output)
         Assert.Contains("bm_lamppost", printed)
         Assert.DoesNotContain("bm_bench", printed)
         Assert.Contains("cj_crate", printed)
         Assert.Contains("SETTING MODEL TO : bm_lamppost", output)
+    End Sub
+
+    <Fact>
+    Public Sub DrawSwitchesTheCurrentAreaMarkersOffAndOn()
+        Dim game As HostSession = GameWithWorldDatabase()
+
+        Dim output As String = game.Run("camera 0 0 30", "tick 2", "draw", "tick 2", "camera 0 0 45", "tick 2", "draw", "tick 2")
+
+        Assert.DoesNotContain("error", output)
+        Dim markers As String() = Lines(output).Where(Function(l) l.StartsWith("screen: checkpoint")).ToArray()
+        Assert.Equal({"screen: checkpoint at (96, 96, 20)", "screen: checkpoint at (96, 108, 20)", "screen: checkpoint at (110, 108, 20)",
+                      "screen: checkpoint at (110, 96, 20)", "screen: checkpoint at (96, 96, 30)", "screen: checkpoint at (96, 108, 30)",
+                      "screen: checkpoint at (110, 108, 30)", "screen: checkpoint at (110, 96, 30)"}, markers)
     End Sub
 
     <Fact>

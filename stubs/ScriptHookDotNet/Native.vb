@@ -1,6 +1,7 @@
 ' Stand-in for the game's script-hook API: natives called by name. Those whose result the code
-' reads are answered from the in-memory world, those that change the world act on it, text drawn
-' on screen is captured; drawing, sound, weather and the rest are accepted and do nothing.
+' reads are answered from the in-memory world, those that change the world act on it, text and
+' checkpoints drawn on screen are captured; other drawing, sound, weather and the rest are
+' accepted and do nothing.
 Imports System.Globalization
 
 Namespace GTA.Native
@@ -138,6 +139,8 @@ Namespace GTA.Native
                     CType(a(0), Pointer).SetValue(1)
                 Case "DISPLAY_TEXT_WITH_LITERAL_STRING"
                     Engine.Screen.Add(CStr(a(3)))
+                Case "DRAW_CHECKPOINT"
+                    Engine.Screen.Add("checkpoint at " & New Vector3(Num(a(0)), Num(a(1)), Num(a(2))).ToString())
                 Case "DISPLAY_RADAR"
                     If radarShown Is Nothing OrElse radarShown.Value <> CBool(a(0)) Then Engine.WorldEvent("radar " & If(CBool(a(0)), "on", "off"))
                     radarShown = CBool(a(0))
