@@ -87,10 +87,10 @@ Module WPL_Editor
     Public Sub toggleEditing(ByVal val As Integer)
         If val = 0 Then
             EDIT_ACTIVATE = Not EDIT_ACTIVATE
+            debugThis("EDIT MODE " & If(EDIT_ACTIVATE, "ON", "OFF"))
         Else
             EDIT_ACTIVATE = False
         End If
-        debugThis("EDIT MODE " & If(EDIT_ACTIVATE, "ON", "OFF"))
     End Sub
 
     ''' <summary>

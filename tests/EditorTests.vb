@@ -40,7 +40,7 @@ Public Class EditorTests
         Dim events As String() = output.Split(ControlChars.Lf).Where(Function(l) l.StartsWith("world: player") OrElse l.Contains("scripted camera") OrElse l.Contains("EDIT MODE") OrElse l.StartsWith("world: deleted")).ToArray()
         Dim onLines As String() = {"world: player hidden", "world: scripted camera on at (0, -4, 2)", "world: player frozen", "screen: EDIT MODE ON"}
         Dim offLines As String() = {"world: player unfrozen", "world: player shown", "world: scripted camera off", "screen: EDIT MODE OFF"}
-        Dim expected As String() = onLines.Concat(offLines).Concat(onLines).Concat({"world: deleted bm_bench at (100, 109.799, 0)"}).Concat(offLines).ToArray()
+        Dim expected As String() = onLines.Concat(offLines).Concat(onLines).Concat({"world: deleted bm_bench at (100, 109.799, 0)"}).Concat(offLines.Take(3)).ToArray()
         Assert.Equal(expected, events)
     End Sub
 
