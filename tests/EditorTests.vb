@@ -21,10 +21,6 @@ Public Class EditorTests
         Return result.ToArray()
     End Function
 
-    Private Shared Function Count(ByVal output As String, ByVal part As String) As Integer
-        Return (output.Length - output.Replace(part, "").Length) \ part.Length
-    End Function
-
     Private Shared Function Placement(ByVal game As HostSession, ByVal name As String) As String
         Return File.ReadAllText(game.FilePath("scripts\placement\" & name))
     End Function

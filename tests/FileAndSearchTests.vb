@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
@@ -25,14 +24,6 @@ Public Class FileAndSearchTests
         Dim game As New HostSession()
         File.WriteAllLines(game.FilePath("scripts\placement\world.dat"), {DowntownArea, HarbourArea})
         Return game
-    End Function
-
-    Private Shared Function Lines(ByVal output As String) As String()
-        Return output.Split(New Char() {ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
-    End Function
-
-    Private Shared Function Count(ByVal output As String, ByVal text As String) As Integer
-        Return Regex.Matches(output, Regex.Escape(text)).Count
     End Function
 
     <Fact>

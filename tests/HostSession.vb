@@ -48,3 +48,24 @@ Public Class HostSession
         Next
     End Sub
 End Class
+
+''' <summary>Reading what the program printed.</summary>
+Public Module Printed
+    Public Function Lines(ByVal output As String) As String()
+        Return output.Split(New Char() {ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    Public Function Count(ByVal output As String, ByVal text As String) As Integer
+        Return (output.Length - output.Replace(text, "").Length) \ text.Length
+    End Function
+
+    ''' <summary>Each text appears in the output after the one before it.</summary>
+    Public Sub AssertInOrder(ByVal output As String, ByVal ParamArray texts As String())
+        Dim at As Integer = 0
+        For Each t As String In texts
+            Dim found As Integer = output.IndexOf(t, at, StringComparison.Ordinal)
+            Xunit.Assert.True(found >= 0, "missing in order: " & t)
+            at = found + t.Length
+        Next
+    End Sub
+End Module

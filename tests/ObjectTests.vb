@@ -24,20 +24,6 @@ Public Class ObjectTests
         Return lines.Skip(1).TakeWhile(Function(l) l <> "end").ToArray()
     End Function
 
-    ''' <summary>Each text appears in the output after the one before it.</summary>
-    Private Shared Sub AssertInOrder(ByVal output As String, ByVal ParamArray texts As String())
-        Dim at As Integer = 0
-        For Each t As String In texts
-            Dim found As Integer = output.IndexOf(t, at, StringComparison.Ordinal)
-            Assert.True(found >= 0, "missing in order: " & t)
-            at = found + t.Length
-        Next
-    End Sub
-
-    Private Shared Function Count(ByVal output As String, ByVal text As String) As Integer
-        Return (output.Length - output.Replace(text, "").Length) \ text.Length
-    End Function
-
     <Fact>
     Public Sub WheelKeysAndRaysSelectAndZTakesTheCameraToTheSelection()
         Dim game As New HostSession()
