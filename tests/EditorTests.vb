@@ -196,6 +196,20 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub RadarFollowsTheDisableRadarSettingOnTheNextFrame()
+        Dim game As New HostSession()
+        Dim shown As String = game.Run("tick 1")
+        Dim ini As String = game.FilePath("scripts\wpledit.ini")
+        File.WriteAllText(ini, File.ReadAllText(ini).Replace("DISABLE_RADAR=False", "DISABLE_RADAR=True"))
+
+        Dim hidden As String = game.Run("tick 1")
+
+        Assert.Contains("world: radar on", shown)
+        Assert.Contains("world: radar off", hidden)
+        Assert.DoesNotContain("radar on", hidden)
+    End Sub
+
+    <Fact>
     Public Sub HelpTipAfterIdleWithKeysAndSettingsFilledInThenEnterPageDownAndInfo()
         Dim game As New HostSession()
 
