@@ -1,6 +1,6 @@
 ' Stand-in for the game-memory library. The game's memory is a plain empty memory here: reads
 ' give what was written at that place, else 0. Hiding or showing the game's own map instances
-' (setVisibility / setCollision) records the state and prints it as a world event.
+' (setVisibility / setCollision) prints the new state as a world event.
 Imports System.Collections.Generic
 Imports System.Globalization
 
@@ -8,7 +8,6 @@ Namespace MemBiter
 
     Public Module Functions
         Private ReadOnly memory As New Dictionary(Of String, Object)
-        Private ReadOnly mapStates As New Dictionary(Of String, Integer)
 
         Private Function Read(ByVal place As String) As Object
             If memory.ContainsKey(place) Then Return memory(place)
@@ -65,7 +64,6 @@ Namespace MemBiter
 
         Private Sub SetMapState(ByVal what As String, ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal radius As Single, ByVal hash As Integer, ByVal state As Integer)
             Dim place As String = String.Format(CultureInfo.InvariantCulture, "map {0} near ({1:0.###}, {2:0.###}, {3:0.###}) within {4:0.###}", hash, x, y, z, radius)
-            mapStates(what & " " & place) = state
             System.Console.Out.WriteLine("world: " & place & " " & what & " " & state)
             System.Console.Out.Flush()
         End Sub

@@ -10,7 +10,6 @@ Namespace GTA
         Public Const FRAME_MS As Integer = 100
 
         Public Shared Clock As Integer = 0
-        Public Shared Paused As Boolean = False
         Public Shared Scripts As New List(Of Script)
         Public Shared Objects As New List(Of [Object])
         Public Shared Blips As New List(Of Blip)

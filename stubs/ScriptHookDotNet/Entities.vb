@@ -53,7 +53,6 @@ Namespace GTA
         Friend Dynamic As Boolean = False
         Friend Velocity As Vector3
         Private ReadOnly _handle As Integer
-        Private _rotation As New Quaternion(0, 0, 0, 1)
 
         Friend Sub New(ByVal objectModel As Model, ByVal objectPosition As Vector3)
             Model = objectModel
@@ -67,35 +66,23 @@ Namespace GTA
         Public Property FreezePosition As Boolean
         Public Property Collision As Boolean = True
         Public Property Visible As Boolean = True
-        Friend Property Lights As Boolean
-
-        Public Property RotationQuaternion As Quaternion
-            Get
-                Return _rotation
-            End Get
-            Set(ByVal value As Quaternion)
-                _rotation = value
-            End Set
-        End Property
+        Public Property RotationQuaternion As New Quaternion(0, 0, 0, 1)
 
         Public Property Rotation As Vector3
             Get
-                Return _rotation.ToRotation()
+                Return RotationQuaternion.ToRotation()
             End Get
             Set(ByVal value As Vector3)
-                _rotation = Quaternion.FromRotation(value)
+                RotationQuaternion = Quaternion.FromRotation(value)
             End Set
         End Property
 
         Public Property Heading As Single
             Get
-                Dim h As Single = Rotation.Z Mod 360.0F
-                If h < 0 Then h += 360.0F
-                Return h
+                Return RotationQuaternion.Heading()
             End Get
             Set(ByVal value As Single)
-                Dim r As Vector3 = Rotation
-                Rotation = New Vector3(r.X, r.Y, value)
+                RotationQuaternion = RotationQuaternion.WithHeading(value)
             End Set
         End Property
 
@@ -206,13 +193,10 @@ Namespace GTA
 
         Public Property Heading As Single
             Get
-                Dim h As Single = Rotation.Z Mod 360.0F
-                If h < 0 Then h += 360.0F
-                Return h
+                Return RotationQuaternion.Heading()
             End Get
             Set(ByVal value As Single)
-                Dim r As Vector3 = Rotation
-                Rotation = New Vector3(r.X, r.Y, value)
+                RotationQuaternion = RotationQuaternion.WithHeading(value)
             End Set
         End Property
 

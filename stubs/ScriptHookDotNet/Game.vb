@@ -87,12 +87,10 @@ Namespace GTA
         End Sub
 
         Public Shared Sub Pause()
-            Engine.Paused = True
             Engine.WorldEvent("paused")
         End Sub
 
         Public Shared Sub Unpause()
-            Engine.Paused = False
             Engine.WorldEvent("unpaused")
         End Sub
 

@@ -143,6 +143,19 @@ Namespace GTA
                                CSng(Math.Atan2(-2 * (X * Y - W * Z), 1 - 2 * (X * X + Z * Z)) * r))
         End Function
 
+        ''' <summary>The heading (Z rotation) in degrees, from 0 up to 360.</summary>
+        Friend Function Heading() As Single
+            Dim h As Single = ToRotation().Z Mod 360.0F
+            If h < 0 Then h += 360.0F
+            Return h
+        End Function
+
+        ''' <summary>The same pitch and roll with another heading.</summary>
+        Friend Function WithHeading(ByVal heading As Single) As Quaternion
+            Dim r As Vector3 = ToRotation()
+            Return FromRotation(New Vector3(r.X, r.Y, heading))
+        End Function
+
         Public Overrides Function ToString() As String
             Return String.Format(CultureInfo.InvariantCulture, "({0:0.###}, {1:0.###}, {2:0.###}, {3:0.###})", X, Y, Z, W)
         End Function

@@ -108,7 +108,6 @@ Namespace GTA.Native
                 Case "DOES_OBJECT_HAVE_PHYSICS"
                     Return CType(a(0), GTA.Object).Dynamic
                 Case "SET_OBJECT_LIGHTS"
-                    CType(a(0), GTA.Object).Lights = CBool(a(1))
                     Engine.WorldEvent("lights " & If(CBool(a(1)), "on", "off") & " on " & CType(a(0), GTA.Object).Model.Name)
                 Case "SET_STATE_OF_CLOSEST_DOOR_OF_TYPE"
                     Engine.WorldEvent("door " & Engine.ModelName(CInt(a(0))) & " near " & New Vector3(Num(a(1)), Num(a(2)), Num(a(3))).ToString() & If(CBool(a(4)), " locked", " unlocked"))
