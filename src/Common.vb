@@ -21,7 +21,7 @@ Module Common
     ''' <summary>
     ''' The selected object's info line, drawn by WPL_HUD.drawObjectInfo.
     ''' </summary>
-    Public MODELINFO As New DrawString
+    Public MODELINFO As New DrawString With {.ForeColor = Drawing.Color.White}
 
     Sub printDebugMsg(ByVal msg As String)
         Game.Console.Print(msg)

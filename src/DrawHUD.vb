@@ -117,6 +117,7 @@ Module DrawHUD
         'drawing secondary stuff now
         'drawing variable text
         HUD2.BackColor = Color.FromArgb(200, 20, 20, 20)
+        HUD2.ForeColor = Color.White
         HUD2.PositionY = 175
         HUD2.PositionX = CType(Game.Resolution.Width / 2, Integer)
         HUD2.Background = True

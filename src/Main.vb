@@ -788,6 +788,7 @@ Public Class Main
         End If
         If DESTROY_SESSION Then askBeforeDestruction()
         If WPL_Editor.EDIT_ACTIVATE Then
+            findClosestObjectAtPos()
             If Game.Mouse.isButtonDown(MouseButtons.Right) Then
                 [Function].Call("DRAW_RECT", 0.5, 0.5, 0.01, 0.01, 200, 20, 100, 100)
 

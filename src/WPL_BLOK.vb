@@ -126,6 +126,8 @@ Module WPL_BLOK
                         Else
                             BLOCKS(BLOK_CURRENT) = BLOK_EDIT
                         End If
+                        ' The stored block keeps its corners; later edits go to a copy of it.
+                        BLOK_EDIT = New BLOK(BLOK_EDIT.X1, BLOK_EDIT.Y1, BLOK_EDIT.X2, BLOK_EDIT.Y2, BLOK_EDIT.X3, BLOK_EDIT.Y3, BLOK_EDIT.X4, BLOK_EDIT.Y4, BLOK_EDIT.Signature)
 
                         BLOK_AREA_CURRENT_POINT = 0
                         BLOK_AREA.Clear()

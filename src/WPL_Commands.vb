@@ -397,6 +397,10 @@ Module WPL_Commands
                 [Function].Call("SET_ACTIVATE_OBJECT_PHYSICS_AS_SOON_AS_IT_IS_UNFROZEN", OBJECTS.Item(SELECTED), True)
                 OBJECTS.Item(SELECTED).FreezePosition = False
 
+                If SELECTED_OBJECTS.Count > 1 Then
+                    selectionUnFrozen()
+                End If
+
             End If
 
         End If

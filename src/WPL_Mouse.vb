@@ -113,7 +113,7 @@ Module WPL_Mouse
         Dim movementVector As Vector3 = HeadingToDirection(orient)
 
 
-        If EDITING_ADD_NEW = False And SELECTED > OBJECTS.Count Then
+        If EDITING_ADD_NEW = False And OBJECTS.Count > SELECTED And Not NEW_POINT Then
             updateSelectedAngles(SELECTED)
             EDITING_ADD_NEW = True
             movementVector = New Vector3(0, 0, 0)

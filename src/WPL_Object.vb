@@ -62,12 +62,12 @@ Public Module WPL_Object
         Game.Console.Print("ADDING OBJECT TO LOAD LIST: " & ModelName)
     End Sub
     Public Sub preloadModels()
+        ' True only when models are queued and every one of them has loaded.
+        ARE_ALL_MODELS_LOADED = LOADING_OBJ.Count > 0
         For Each obj In LOADING_OBJ
             If Not Native.Function.Call(Of Boolean)("HAS_MODEL_LOADED", obj.ObjectHash) Then
                 Native.Function.Call("REQUEST_MODEL", obj.ObjectHash)
                 ARE_ALL_MODELS_LOADED = False
-            Else
-                ARE_ALL_MODELS_LOADED = True
             End If
         Next
     End Sub

@@ -77,10 +77,10 @@ Public Class EditorTests
         Dim game As New HostSession()
 
         ' With the button held, a second bench comes once the point has moved dist (3) away;
-        ' then Q with the wheel raises it by obj_z and Y with the wheel turns it by obj_roll.
+        ' then Y with the wheel turns it by obj_roll and Q with the wheel raises it by obj_z.
         Dim output As String = game.Run("tick 1", "key F5", "model bm_bench", "camera 100 90 20 -45 0",
             "obj_z 2", "obj_roll 90", "dist 3", "hold G", "tick 2", "down left", "tick 1", "mouse 3.2 0", "tick 2", "up left", "release G",
-            "hold Q", "wheel -1", "tick 1", "release Q", "hold Y", "wheel -1", "tick 1", "release Y", "key F6", "tick 1")
+            "hold Y", "wheel -1", "tick 1", "release Y", "hold Q", "wheel -1", "tick 1", "release Q", "key F6", "tick 1")
 
         Assert.DoesNotContain("error", output)
         Assert.Contains("Height offset set to : 2", output)
@@ -193,6 +193,29 @@ Public Class EditorTests
         Assert.DoesNotContain("error", output)
         Assert.Contains("screen: WPL tool", output)
         Assert.Equal(2, Count(output, "screen: Selected: bm_bench"))
+    End Sub
+
+    <Fact>
+    Public Sub MessageLineHoldsFiveSecondsThenFadesOffTheScreen()
+        Dim game As New HostSession()
+
+        ' Shown again after 4 s it is still on screen; after the hold and the fade it is gone.
+        Dim output As String = game.Run("tick 1", "move 4", "tick 40", "move 4", "tick 95", "move 4", "tick 1")
+
+        Assert.DoesNotContain("error", output)
+        Assert.Equal(2, Count(output, "screen: Setting mouse speed to 4"))
+    End Sub
+
+    <Fact>
+    Public Sub TelSetsWhereLeavingTheEditorPutsThePlayer()
+        Dim game As New HostSession()
+
+        Dim output As String = game.Run("tick 1", "key F5", "camera 100 90 20", "tel", "tick 1", "key F5", "tick 1",
+            "key F5", "camera 50 60 10", "tel", "key F5", "tick 1")
+
+        Assert.DoesNotContain("error", output)
+        Dim moves As String() = Lines(output).Where(Function(l) l.StartsWith("world: player at")).ToArray()
+        Assert.Equal({"world: player at (100, 90, 0)", "world: player at (50, 60, 0)"}, moves)
     End Sub
 
     <Fact>

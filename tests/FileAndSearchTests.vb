@@ -71,6 +71,18 @@ Public Class FileAndSearchTests
     End Sub
 
     <Fact>
+    Public Sub MSaysModelsAreLoadedOnlyWhenEveryQueuedModelIs()
+        Dim game As HostSession = GameWithWorldDatabase()
+
+        ' The search's first frame queues bench, lamppost and bin; only the bin, the last, is loaded.
+        Dim output As String = game.Run("tick 1", "model bm_bin", "camera 101 100 3", "search pos", "tick 1", "key M", "tick 1")
+
+        Assert.DoesNotContain("error", output)
+        Assert.Contains("screen: models loaded: False", output)
+        Assert.DoesNotContain("models loaded: True", output)
+    End Sub
+
+    <Fact>
     Public Sub HideModeOnlyHidesGrabModeOnlySetsTheModelAndPageUpFlipsTheFoundItems()
         Dim game As HostSession = GameWithWorldDatabase()
 
@@ -164,6 +176,28 @@ Public Class FileAndSearchTests
     End Sub
 
     <Fact>
+    Public Sub ObjectsPlacedInAnInteriorAreExportedWithTheirOffsetToIntTxt()
+        Dim game As New HostSession()
+
+        Dim output As String = game.Run("interior int_shop 200 200 0", "tick 1", "key F5",
+            "model cj_crate", "camera 100 90 20 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1",
+            "model bm_bench", "camera 203 195 10 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1",
+            "key F6", "tick 1")
+
+        Assert.DoesNotContain("error", output)
+        Assert.Contains("world: bm_bench added to a room of int_shop", output)
+        Assert.Contains("screen: You are placing objects to int_shop", output)
+        Dim interior As String() = File.ReadAllLines(game.FilePath("scripts\placement\_TEMP_PLACMENT_int.txt"))
+        Assert.Equal(3, interior.Length)
+        Assert.StartsWith("#MUST BE PLACED IN IDE FILE : ", interior(0))
+        Assert.EndsWith("int_rooms.ide", interior(0))
+        Assert.Equal({"#BELOW: int_shop", "bm_bench,3,4.192398,0,0,0,0,1, 0, 384,"}, interior.Skip(1))
+        Dim placed As String = File.ReadAllText(game.FilePath("scripts\placement\_TEMP_PLACMENT"))
+        Assert.Contains("cj_crate,100,109.799,0,", placed)
+        Assert.Contains("bm_bench,203,204.1924,0,", placed)
+    End Sub
+
+    <Fact>
     Public Sub UpdateAddsTheIplLineAfterTheIplListOnceAndKeepsABackup()
         Dim game As New HostSession()
         Dim original As String() = File.ReadAllLines(game.FilePath("common\data\gta.dat"))
@@ -197,6 +231,26 @@ Public Class FileAndSearchTests
         Assert.Contains("world: sphere 4 removed", output)
         Assert.Contains("screen: BLOK REMOVED", output)
         Assert.EndsWith("BLOCKS: 0", output.TrimEnd())
+    End Sub
+
+    <Fact>
+    Public Sub BlocksDefinedOneAfterTheOtherStayTwoAreas()
+        Dim game As New HostSession()
+
+        ' After rebuild, block 0 and then block 1 are redefined; a 3 between them must not move
+        ' block 0.
+        Dim output As String = game.Run("tick 1", "rebuild", "tick 4", "key F5", "showb 0",
+            "camera 100 90 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
+            "camera 120 70 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2", "key D3", "tick 1", "showb 1",
+            "camera 300 290 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
+            "camera 320 270 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
+            "showb 0", "tick 1", "showb 1", "tick 1")
+
+        Assert.DoesNotContain("error", output)
+        Dim spheres As String() = Lines(output).Where(Function(l) l.StartsWith("world: sphere") And l.Contains(" at ")).Skip(8).ToArray()
+        Assert.Equal({"world: sphere 9 at (100, 109.799, 0)", "world: sphere 10 at (120, 109.799, 0)", "world: sphere 11 at (120, 89.799, 0)",
+                      "world: sphere 12 at (100, 89.799, 0)", "world: sphere 13 at (300, 309.799, 0)", "world: sphere 14 at (320, 309.799, 0)",
+                      "world: sphere 15 at (320, 289.799, 0)", "world: sphere 16 at (300, 289.799, 0)"}, spheres)
     End Sub
 
     <Fact>

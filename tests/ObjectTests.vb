@@ -59,18 +59,21 @@ Public Class ObjectTests
     End Sub
 
     <Fact>
-    Public Sub YDragMovesTheSelectedObjectFromThePlacingPointAndTheGroupFollows()
+    Public Sub YDragMovesTheSelectedObjectFromItsOwnPositionAndTheGroupFollows()
         Dim game As New HostSession()
 
-        ' The crate alone 1 to the right of the placing point, then bench and crate (Shift+Space
-        ' makes the bench the anchor): the bench comes to the point, 1 more, and the crate follows.
+        ' With the placing point moved away, the crate alone 1 to the right (K finds the door at
+        ' its new place), then bench and crate (Shift+Space makes the bench the anchor): the bench
+        ' moves 1 from its own place, and the crate follows.
         Dim output As String = game.Run(WithTwoObjects(
-            "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1",
+            "camera 130 90 20 -45 0", "hold G", "tick 2", "release G", "tick 1",
+            "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1", "key K", "tick 1",
             "key Shift+Space", "tick 1",
             "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1", "key F6", "tick 1"))
 
         Assert.DoesNotContain("error", output)
-        Assert.Equal({"bm_bench,112,109.799,0,0,0,0,1", "cj_crate,112,109.799,0,0,0,0,1"}, Placed(game))
+        Assert.Contains("world: door cj_crate near (111, 109.799, 0)", output)
+        Assert.Equal({"bm_bench,101,109.799,0,0,0,0,1", "cj_crate,112,109.799,0,0,0,0,1"}, Placed(game))
     End Sub
 
     <Fact>
@@ -86,8 +89,9 @@ Public Class ObjectTests
             "key T", "tick 1", "key F6", "tick 1"))
 
         Assert.DoesNotContain("error", output)
-        AssertInOrder(output, "screen: (110, 109.799, 0.5) : (0, 0, 30)", "screen: (110, 109.799, 0.5) : (30, 0, 30)",
-                      "screen: (110, 109.799, 0.5) : (30, 30, 30)")
+        ' The drag starts from the crate's stored place, which Q does not change.
+        AssertInOrder(output, "screen: (110, 109.799, 0) : (0, 0, 30)", "screen: (110, 109.799, 0) : (30, 0, 30)",
+                      "screen: (110, 109.799, 0) : (30, 30, 30)")
         ' The bench followed the crate up, down and up; grounding puts the crate down and levels it
         ' on the flat ground, keeping its heading.
         Assert.Equal({"bm_bench,100,109.799,0.5,0,0,0,1", "cj_crate,110,109.799,0,0,0,-0.258819,0.9659258"}, Placed(game))
@@ -212,10 +216,28 @@ Public Class ObjectTests
     Public Sub PhysicsAndPushActOnEveryObjectOfAGroup()
         Dim game As New HostSession()
 
-        Dim output As String = game.Run(WithTwoObjects("key Shift+Space", "tick 1", "click middle", "tick 1", "key P", "tick 1"))
+        ' F freezes the group in the air and U lets both move on (the fov line marks the point).
+        Dim output As String = game.Run(WithTwoObjects("key Shift+Space", "tick 1", "click middle", "tick 1", "key P", "tick 1",
+            "key F", "tick 5", "fov 50", "key U", "tick 8"))
 
         Assert.DoesNotContain("error", output)
         AssertInOrder(output, "world: force (0, 0.054, -0.054) on bm_bench", "world: force (0, 0.057, -0.057) on cj_crate",
-                      "world: force (0, 0, 0.2) on bm_bench", "world: force (0, 0, 0.2) on cj_crate")
+                      "world: force (0, 0, 0.2) on bm_bench", "world: force (0, 0, 0.2) on cj_crate", "screen: FROZEN", "FOV set to : 50")
+        Dim afterU As String = output.Substring(output.IndexOf("FOV set to : 50"))
+        Assert.Contains("world: bm_bench came to rest", afterU)
+        Assert.Contains("world: cj_crate came to rest", afterU)
+    End Sub
+
+    <Fact>
+    Public Sub NBlipsEveryObjectOfTheCurrentModelOncePerPress()
+        Dim game As New HostSession()
+
+        Dim output As String = game.Run(WithTwoObjects(
+            "model bm_bench", "camera 120 90 20 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1",
+            "hold N", "tick 2", "release N", "tick 1"))
+
+        Assert.DoesNotContain("error", output)
+        Dim blips As String() = Lines(output.Substring(output.IndexOf("screen: Selected: bm_bench", output.IndexOf("created bm_bench at (120")))).Where(Function(l) l.StartsWith("world: blip")).ToArray()
+        Assert.Equal({"world: blip on bm_bench at (100, 109.799, 0)", "world: blip on bm_bench at (120, 109.799, 0)"}, blips)
     End Sub
 End Class

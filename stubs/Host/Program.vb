@@ -65,6 +65,8 @@ Module Program
             Case "camera"
                 Game.CurrentCamera.Position = New Vector3(Number(args(0)), Number(args(1)), Number(args(2)))
                 If args.Length >= 5 Then Game.CurrentCamera.Rotation = New Vector3(Number(args(3)), 0, Number(args(4)))
+            Case "interior"
+                Engine.Interiors.Add(New KeyValuePair(Of String, Vector3)(args(0), New Vector3(Number(args(1)), Number(args(2)), Number(args(3)))))
             Case "player"
                 Engine.LocalPlayer.Character.Position = New Vector3(Number(args(0)), Number(args(1)), Number(args(2)))
             Case Else

@@ -1,5 +1,6 @@
 ' Stand-in for the game-memory library. The game's memory is a plain empty memory here: reads
-' give what was written at that place, else 0. Hiding or showing the game's own map instances
+' give what was written at that place, else 0, but for the interior pool, whose entries hold the
+' interiors of the game stand-in's world. Hiding or showing the game's own map instances
 ' (setVisibility / setCollision) prints the new state as a world event.
 Imports System.Collections.Generic
 Imports System.Globalization
@@ -8,6 +9,7 @@ Namespace MemBiter
 
     Public Module Functions
         Private ReadOnly memory As New Dictionary(Of String, Object)
+        Private Const INTERIOR_POOL As Integer = &H165D2E4
 
         Private Function Read(ByVal place As String) As Object
             If memory.ContainsKey(place) Then Return memory(place)
@@ -30,8 +32,19 @@ Namespace MemBiter
             memory(address & "+" & offset) = value
         End Sub
 
+        ''' <summary>
+        ''' An interior's entry in the interior pool: its name's hash at 316 and its origin at 0x10,
+        ''' 0x14 and 0x18. Other pools, and handles of no interior, give address 0.
+        ''' </summary>
         Public Function GetAddressOfItemInPool(ByVal pool As Integer, ByVal handle As Integer) As Integer
-            Return 0
+            If pool <> INTERIOR_POOL OrElse handle < 1 OrElse handle > GTA.Engine.Interiors.Count Then Return 0
+            Dim address As Integer = INTERIOR_POOL + handle * &H200
+            Dim interior As KeyValuePair(Of String, GTA.Vector3) = GTA.Engine.Interiors(handle - 1)
+            memory(address & "+316") = GTA.Game.GenerateHash(interior.Key)
+            memory(address & "+16") = interior.Value.X
+            memory(address & "+20") = interior.Value.Y
+            memory(address & "+24") = interior.Value.Z
+            Return address
         End Function
 
         Public Function getModelInfoInt(ByVal model As Integer, ByVal table As Integer, ByVal offset As Integer) As Integer

@@ -26,6 +26,10 @@ Namespace GTA
         Public Shared MouseMove As PointF
         Public Shared Wheel As Integer
 
+        ' The game's interiors (host line "interior NAME X Y Z"): name and origin. An interior's
+        ' handle, and the key of its room, is its index + 1.
+        Public Shared Interiors As New List(Of KeyValuePair(Of String, Vector3))
+
         Public Shared GameCamera As New Camera(True) With {.Position = New Vector3(0, -4, 2)}
         Public Shared ActiveCamera As Camera
         Public Shared LocalPlayer As New Player
@@ -46,6 +50,11 @@ Namespace GTA
         Public Shared Function ModelName(ByVal hash As Integer) As String
             If ModelNames.ContainsKey(hash) Then Return ModelNames(hash)
             Return hash.ToString()
+        End Function
+
+        ''' <summary>The handle of the interior whose origin is horizontally within 10 m of the point, else 0.</summary>
+        Public Shared Function InteriorAt(ByVal point As Vector3) As Integer
+            Return Interiors.FindIndex(Function(i) Vector2.Distance(New Vector2(point.X, point.Y), New Vector2(i.Value.X, i.Value.Y)) <= 10) + 1
         End Function
 
         Public Shared Function IsKeyHeld(ByVal key As Keys) As Boolean

@@ -124,8 +124,17 @@ Namespace GTA
 
         Private _frozen As Boolean = False
         Private _visible As Boolean = True
+        Private _position As Vector3
 
         Public Property Position As Vector3
+            Get
+                Return _position
+            End Get
+            Set(ByVal value As Vector3)
+                If value <> _position Then Engine.WorldEvent("player at " & value.ToString())
+                _position = value
+            End Set
+        End Property
 
         Public Property FreezePosition As Boolean
             Get
@@ -221,14 +230,17 @@ Namespace GTA
         Friend Sub New(ByVal blipTarget As [Object])
             Target = blipTarget
             Engine.Blips.Add(Me)
+            Engine.WorldEvent("blip on " & Target.Model.Name & " at " & Target.Position.ToString())
         End Sub
 
         Public Property Color As Integer
         Public Property Icon As Integer
 
         Public Sub Delete()
+            If Not Exists Then Return
             Exists = False
             Engine.Blips.Remove(Me)
+            Engine.WorldEvent("blip removed from " & Target.Model.Name)
         End Sub
     End Class
 

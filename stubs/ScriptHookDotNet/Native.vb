@@ -1,7 +1,7 @@
 ' Stand-in for the game's script-hook API: natives called by name. Those whose result the code
-' reads are answered from the in-memory world, those that change the world act on it, text and
-' checkpoints drawn on screen are captured; other drawing, sound, weather and the rest are
-' accepted and do nothing.
+' reads are answered from the in-memory world, those that change the world act on it, text (while
+' its colour's alpha is above 0) and checkpoints drawn on screen are captured; other drawing,
+' sound, weather and the rest are accepted and do nothing.
 Imports System.Globalization
 
 Namespace GTA.Native
@@ -68,6 +68,7 @@ Namespace GTA.Native
         Private Shared ReadOnly random As New Random()
         Private Shared sphereCount As Integer = 0
         Private Shared radarShown As Boolean? = Nothing
+        Private Shared textAlpha As Integer = 255
 
         Private Sub New()
         End Sub
@@ -121,9 +122,15 @@ Namespace GTA.Native
                 Case "GENERATE_RANDOM_FLOAT_IN_RANGE"
                     CType(a(2), Pointer).SetValue(Num(a(0)) + CSng(random.NextDouble()) * (Num(a(1)) - Num(a(0))))
                 Case "GET_KEY_FOR_VIEWPORT_IN_ROOM"
-                    ' The world has no interior rooms.
-                    CType(a(1), Pointer).SetValue(-1)
-                    Return -1
+                    ' The room of the interior around the camera, else -1.
+                    Dim key As Integer = Engine.InteriorAt(Game.CurrentCamera.Position)
+                    If key = 0 Then key = -1
+                    CType(a(1), Pointer).SetValue(key)
+                    Return key
+                Case "GET_INTERIOR_AT_COORDS"
+                    CType(a(3), Pointer).SetValue(Engine.InteriorAt(New Vector3(Num(a(0)), Num(a(1)), Num(a(2)))))
+                Case "ADD_OBJECT_TO_INTERIOR_ROOM_BY_KEY"
+                    Engine.WorldEvent(CType(a(0), GTA.Object).Model.Name & " added to a room of " & Engine.Interiors(CInt(a(1)) - 1).Key)
                 Case "GET_WATER_HEIGHT"
                     ' No water: the height stays unwritten.
                 Case "ADD_SPHERE"
@@ -136,8 +143,11 @@ Namespace GTA.Native
                     Return If(a(1) Is Nothing, 0, CStr(a(1)).Length) * 0.01F
                 Case "GET_GAME_VIEWPORT_ID"
                     CType(a(0), Pointer).SetValue(1)
+                Case "SET_TEXT_COLOUR"
+                    textAlpha = CInt(a(3))
                 Case "DISPLAY_TEXT_WITH_LITERAL_STRING"
-                    Engine.Screen.Add(CStr(a(3)))
+                    ' Text drawn with alpha 0 can't be seen.
+                    If textAlpha > 0 Then Engine.Screen.Add(CStr(a(3)))
                 Case "DRAW_CHECKPOINT"
                     Engine.Screen.Add("checkpoint at " & New Vector3(Num(a(0)), Num(a(1)), Num(a(2))).ToString())
                 Case "DISPLAY_RADAR"
