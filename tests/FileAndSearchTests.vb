@@ -179,10 +179,9 @@ Public Class FileAndSearchTests
     Public Sub ObjectsPlacedInAnInteriorAreExportedWithTheirOffsetToIntTxt()
         Dim game As New HostSession()
 
-        Dim output As String = game.Run("interior int_shop 200 200 0", "tick 1", "key F5",
-            "model cj_crate", "camera 100 90 20 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1",
-            "model bm_bench", "camera 203 195 10 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1",
-            "key F6", "tick 1")
+        ' A bench outside, then one inside.
+        Dim output As String = game.Run({"interior int_shop 200 200 0"}.Concat(PlaceBenchAndSave.Take(9)).Concat(
+            {"tick 1", "camera 203 195 10 -45 0", "hold G", "tick 2", "click left", "tick 2", "release G", "tick 1", "key F6", "tick 1"}).ToArray())
 
         Assert.DoesNotContain("error", output)
         Assert.Contains("world: bm_bench added to a room of int_shop", output)
@@ -193,7 +192,7 @@ Public Class FileAndSearchTests
         Assert.EndsWith("int_rooms.ide", interior(0))
         Assert.Equal({"#BELOW: int_shop", "bm_bench,3,4.192398,0,0,0,0,1, 0, 384,"}, interior.Skip(1))
         Dim placed As String = File.ReadAllText(game.FilePath("scripts\placement\_TEMP_PLACMENT"))
-        Assert.Contains("cj_crate,100,109.799,0,", placed)
+        Assert.Contains("bm_bench,100,109.799,0,", placed)
         Assert.Contains("bm_bench,203,204.1924,0,", placed)
     End Sub
 
@@ -239,12 +238,10 @@ Public Class FileAndSearchTests
 
         ' After rebuild, block 0 and then block 1 are redefined; a 3 between them must not move
         ' block 0.
-        Dim output As String = game.Run("tick 1", "rebuild", "tick 4", "key F5", "showb 0",
-            "camera 100 90 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
-            "camera 120 70 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2", "key D3", "tick 1", "showb 1",
+        Dim output As String = game.Run({"tick 1", "rebuild", "tick 4", "showb 0"}.Concat(DefineBlock).Concat({"key D3", "tick 1", "showb 1",
             "camera 300 290 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
             "camera 320 270 20 -45 0", "hold G", "tick 2", "release G", "key D4", "tick 2",
-            "showb 0", "tick 1", "showb 1", "tick 1")
+            "showb 0", "tick 1", "showb 1", "tick 1"}).ToArray())
 
         Assert.DoesNotContain("error", output)
         Dim spheres As String() = Lines(output).Where(Function(l) l.StartsWith("world: sphere") And l.Contains(" at ")).Skip(8).ToArray()
