@@ -162,6 +162,7 @@ Module WPL_Commands
                     If Not Game.isKeyPressed(KEY_NEW_POINT) Then
 
                         OBJECTS.Item(SELECTED).Position += New Vector3(0, 0, HEIGHT_MOVE)
+                        OBJ_POS.Item(SELECTED) = OBJECTS.Item(SELECTED).Position
 
                         If START_POS.Count = START_ROT.Count And START_POS.Count = OBJECTS.Count And SELECTED_OBJECTS.Count > 0 Then
                             Game.Console.Print("MOVIN MULTI & ")
@@ -185,6 +186,7 @@ Module WPL_Commands
                     EDITED_POS -= New Vector3(0, 0, HEIGHT_MOVE)
                     If Not Game.isKeyPressed(KEY_NEW_POINT) Then
                         OBJECTS.Item(SELECTED).Position -= New Vector3(0, 0, HEIGHT_MOVE)
+                        OBJ_POS.Item(SELECTED) = OBJECTS.Item(SELECTED).Position
 
                         If START_POS.Count = START_ROT.Count And START_POS.Count = OBJECTS.Count And SELECTED_OBJECTS.Count > 0 Then
                             Game.Console.Print("MOVIN MULTI & ")

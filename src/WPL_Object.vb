@@ -343,6 +343,7 @@ Public Module WPL_Object
                     If moveT = moveType.OffsetValue Then
                         OBJECTS(selID).Position = START_POS(selID) + pos
                         OBJECTS(selID).Rotation = START_ROT(selID) + rot
+                        OBJ_POS(selID) = OBJECTS(selID).Position
                         ' Holding T also grounds each object, using its current heading as the
                         ' probe direction.
                         If Game.isKeyPressed(Keys.T) Then
@@ -461,6 +462,7 @@ Public Module WPL_Object
         ' grounding never changes the facing.
         OBJECTS(id).Rotation = New Vector3((yR * yR2), (yL * yL2), OBJECTS(id).Rotation.Z)
         OBJECTS(id).Collision = True
+        OBJ_POS(id) = OBJECTS(id).Position
     End Sub
     Public Sub setQuaternion(g As GTA.Object, quat As Quaternion)
         ' Does nothing if the object no longer exists.

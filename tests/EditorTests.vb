@@ -77,10 +77,10 @@ Public Class EditorTests
         Dim game As New HostSession()
 
         ' With the button held, a second bench comes once the point has moved dist (3) away;
-        ' then Y with the wheel turns it by obj_roll and Q with the wheel raises it by obj_z.
+        ' then Q with the wheel raises it by obj_z and Y with the wheel turns it by obj_roll.
         Dim output As String = game.Run("tick 1", "key F5", "model bm_bench", "camera 100 90 20 -45 0",
             "obj_z 2", "obj_roll 90", "dist 3", "hold G", "tick 2", "down left", "tick 1", "mouse 3.2 0", "tick 2", "up left", "release G",
-            "hold Y", "wheel -1", "tick 1", "release Y", "hold Q", "wheel -1", "tick 1", "release Q", "key F6", "tick 1")
+            "hold Q", "wheel -1", "tick 1", "release Q", "hold Y", "wheel -1", "tick 1", "release Y", "key F6", "tick 1")
 
         Assert.DoesNotContain("error", output)
         Assert.Contains("Height offset set to : 2", output)

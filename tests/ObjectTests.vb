@@ -64,16 +64,20 @@ Public Class ObjectTests
 
         ' With the placing point moved away, the crate alone 1 to the right (K finds the door at
         ' its new place), then bench and crate (Shift+Space makes the bench the anchor): the bench
-        ' moves 1 from its own place, and the crate follows.
+        ' moves 1 from its own place, and the crate follows. A drag of the crate alone then starts
+        ' where it followed to, and the brush finds it there.
         Dim output As String = game.Run(WithTwoObjects(
             "camera 130 90 20 -45 0", "hold G", "tick 2", "release G", "tick 1",
             "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1", "key K", "tick 1",
             "key Shift+Space", "tick 1",
-            "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1", "key F6", "tick 1"))
+            "hold Y", "tick 1", "mouse 0.8 0", "tick 1", "release Y", "tick 1",
+            "key Control+Space", "tick 1", "key Add", "tick 1", "hold Y", "tick 1", "release Y", "tick 1", "key F6", "tick 1",
+            "camera 121.5 90 20 -45 0", "hold G", "tick 2", "release G", "tick 1", "hold R", "hold W", "key Space", "tick 1"))
 
         Assert.DoesNotContain("error", output)
         Assert.Contains("world: door cj_crate near (111, 109.799, 0)", output)
         Assert.Equal({"bm_bench,101,109.799,0,0,0,0,1", "cj_crate,112,109.799,0,0,0,0,1"}, Placed(game))
+        AssertInOrder(output, "screen: Successfully exported", "screen: SELECTED 1 OBJECT")
     End Sub
 
     <Fact>
@@ -86,14 +90,14 @@ Public Class ObjectTests
             "key Control+Space", "tick 1",
             "hold Y", "wheel -1", "tick 1", "hold X", "wheel -1", "tick 1", "release X",
             "hold LShiftKey", "wheel -1", "tick 1", "release LShiftKey", "release Y", "tick 1",
-            "key T", "tick 1", "key F6", "tick 1"))
+            "key T", "tick 1", "hold Y", "tick 1", "release Y", "tick 1", "key F6", "tick 1"))
 
         Assert.DoesNotContain("error", output)
-        ' The drag starts from the crate's stored place, which Q does not change.
-        AssertInOrder(output, "screen: (110, 109.799, 0) : (0, 0, 30)", "screen: (110, 109.799, 0) : (30, 0, 30)",
-                      "screen: (110, 109.799, 0) : (30, 30, 30)")
+        ' The drag starts from the crate's stored place, where Q raised it.
+        AssertInOrder(output, "screen: (110, 109.799, 0.5) : (0, 0, 30)", "screen: (110, 109.799, 0.5) : (30, 0, 30)",
+                      "screen: (110, 109.799, 0.5) : (30, 30, 30)")
         ' The bench followed the crate up, down and up; grounding puts the crate down and levels it
-        ' on the flat ground, keeping its heading.
+        ' on the flat ground, keeping its heading, and a drag after it starts there.
         Assert.Equal({"bm_bench,100,109.799,0.5,0,0,0,1", "cj_crate,110,109.799,0,0,0,-0.258819,0.9659258"}, Placed(game))
     End Sub
 
