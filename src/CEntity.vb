@@ -15,8 +15,8 @@ Public Class CEntity
     ''' </summary>
     Sub New(ByVal vHandle As Integer, Optional vAddress As Integer = 0)
         If vHandle > 0 Then
-            Me.Address = getAddress()
             Me.Handle = vHandle
+            Me.Address = getAddress()
         Else
             Me.Address = vAddress
         End If
@@ -134,9 +134,9 @@ Public Class CEntity
 
     Public ReadOnly Property CollistionVector() As Vector3
         Get
-            Dim vecX As Single = GetInt(&H190, getAddress())
-            Dim vecY As Single = GetInt(&H194, getAddress())
-            Dim vecZ As Single = GetInt(&H198, getAddress())
+            Dim vecX As Single = GetFloat(&H190, getAddress())
+            Dim vecY As Single = GetFloat(&H194, getAddress())
+            Dim vecZ As Single = GetFloat(&H198, getAddress())
 
             Dim vec As New Vector3(vecX, vecY, vecZ)
             Return vec

@@ -74,8 +74,8 @@ Module Common
         RenderID = viewport.Value
         Native.Function.Call("GET_VIEWPORT_POSITION_OF_COORD", XPOS.X, XPOS.Y, XPOS.Z, RenderID, X, Y)
         ' Returns the stored viewX/viewY. They are replaced, rounded to whole pixels, only when
-        ' both differ from the coordinate's X and Y by more than 20.
-        If Math.Abs(viewX - XPOS.X) > 20 And Math.Abs(viewY - XPOS.Y) > 20 Then
+        ' both differ from the new screen X and Y by more than 20.
+        If Math.Abs(viewX - X.Value) > 20 And Math.Abs(viewY - Y.Value) > 20 Then
             viewX = Math.Round(X.Value, 0)
             viewY = Math.Round(Y.Value, 0)
         End If

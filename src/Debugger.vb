@@ -21,7 +21,7 @@ Public Class Debugger : Inherits Script
         End If
 
         Dim datetime_ As DateTime = DateTime.Now
-        Dim time_ As String = datetime_.ToString("yyyy:MM:dd:hh:mm:ss")
+        Dim time_ As String = datetime_.ToString("yyyy:MM:dd:HH:mm:ss")
         Dim msg As String = ""
 
         ' The first parameter is left out of the message, so "bug a b c" gives " b c".

@@ -7,11 +7,11 @@ Public Module GTAVector
     ''' Reads an object's world position through out pointers and returns it as Decimal coordinates.
     ''' </summary>
     Public Function getPosition(ByVal pObject As GTA.Object) As GTAVector3
-        Dim x_out As New Pointer(GetType(Decimal))
-        Dim y_out As New Pointer(GetType(Decimal))
-        Dim z_out As New Pointer(GetType(Decimal))
+        Dim x_out As New Pointer(GetType(Single))
+        Dim y_out As New Pointer(GetType(Single))
+        Dim z_out As New Pointer(GetType(Single))
 
-        Native.Function.Call("GET_OFFSET_FROM_OBJECT_IN_WORLD_COORDS", pObject, x_out, y_out, z_out)
+        Native.Function.Call("GET_OFFSET_FROM_OBJECT_IN_WORLD_COORDS", pObject, 0.0F, 0.0F, 0.0F, x_out, y_out, z_out)
 
         Return New GTAVector3(CType(x_out.Value, Decimal), CType(y_out.Value, Decimal), CType(z_out.Value, Decimal))
 
@@ -21,11 +21,11 @@ Public Module GTAVector
     ''' Same as the object version, but uses the character native for peds.
     ''' </summary>
     Public Function getPosition(ByVal pPed As GTA.Ped) As GTAVector3
-        Dim x_out As New Pointer(GetType(Decimal))
-        Dim y_out As New Pointer(GetType(Decimal))
-        Dim z_out As New Pointer(GetType(Decimal))
+        Dim x_out As New Pointer(GetType(Single))
+        Dim y_out As New Pointer(GetType(Single))
+        Dim z_out As New Pointer(GetType(Single))
 
-        Native.Function.Call("GET_OFFSET_FROM_CHAR_IN_WORLD_COORDS", pPed, x_out, y_out, z_out)
+        Native.Function.Call("GET_OFFSET_FROM_CHAR_IN_WORLD_COORDS", pPed, 0.0F, 0.0F, 0.0F, x_out, y_out, z_out)
         Return New GTAVector3(x_out.Value, y_out.Value, z_out.Value)
 
 

@@ -11,8 +11,8 @@ Public Class Graphics
         End If
         For Each index As Integer In WPL_Editor.SELECTED_OBJECTS
 
-            ' Indices are checked against OBJ_POS, not OBJECTS.
-            If WPL_Editor.OBJ_POS.Count > index Then
+            ' Indices are checked against OBJECTS, the list read below.
+            If WPL_Editor.OBJECTS.Count > index Then
                 ' The checkpoint size is the largest model dimension, so a 2 x 5 x 1 model gets a
                 ' size of 5.
                 Dim coords As Single = WPL_Editor.OBJECTS(index).Model.GetDimensions().Y

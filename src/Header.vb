@@ -89,9 +89,9 @@ Module Maths
     End Function
     Public Function FromAxisAngleDegrees(ByVal deg As Vector3) As Quaternion
 
+        ' The vector's length is the angle in degrees, and its direction the axis.
+        Dim angle As Single = deg.Length()
         deg.Normalize()
-
-        Dim angle As Single
 
 
         Return Quaternion.RotationAxis(deg, Maths.ToRadians(angle))

@@ -238,8 +238,8 @@ Public Class Main
         Dim ix As Integer = 0
 
         Dim oldDate As DateTime = DateTime.Now
-        ' hh is the 12-hour clock with no AM/PM marker.
-        Dim timestamp As String = oldDate.ToString("yyyy:MM:dd:hh:mm:ss")
+        ' HH is the 24-hour clock.
+        Dim timestamp As String = oldDate.ToString("yyyy:MM:dd:HH:mm:ss")
 
 
         Dim blokString As String = ""
@@ -251,6 +251,7 @@ Public Class Main
         Dim bly As Single = 0.0 'bottom-left Y
         Dim brx As Single = 0.0 'bottom-right X
         Dim bry As Single = 0.0 'bottom-right Y
+        Dim seeded As Boolean = False
 
         Game.Console.Print("XX1")
         ' Opens the "inst" section, which is closed by the first "end" after the loop.
@@ -283,8 +284,9 @@ Public Class Main
                     End If
                 End If
 
-                'Write BLOK area too if it's first object in list.
-                If ix = 0 Then
+                'Write BLOK area too if it's the first object in list that still exists.
+                If Not seeded Then
+                    seeded = True
                     tlx = o.Position.X
                     tly = o.Position.Y
                     trx = o.Position.X

@@ -34,7 +34,7 @@ Public Class ScriptInfo : Inherits Script
         If e.Count = 1 Then
             Dim TemIndex As Integer
             If Integer.TryParse(e(0), TemIndex) Then
-                If helpStrings IsNot Nothing AndAlso TemIndex < helpStrings.Length And TemIndex >= 0 Then
+                If helpStrings IsNot Nothing AndAlso TemIndex + 1 < helpStrings.Length And TemIndex >= 0 Then
                     CURRENT_HELP = TemIndex
                     HELP_LAST_TIME = 0
                     LAST_TIME_USER_INPUT = 0
@@ -70,6 +70,7 @@ Public Class ScriptInfo : Inherits Script
     ''' </summary>
     Public Sub replaceKeyNamesWithKeyCodes()
         Dim TempSet As SettingsFile = SettingsFile.Open(Game.InstallFolder & "\scripts\wpledit.ini")
+        TempSet.Load()
 
         If helpStrings.Length > 0 Then
             Dim c As Integer = 0

@@ -180,9 +180,9 @@ Module WPL_BLOK
             Exit Sub
         End If
         Game.Console.Print("BLOCKS: " & BLOCKS.Count)
-        If Not IsNumeric(e(0)) Then Exit Sub
-        Dim sFrom As Integer = Integer.Parse(e(0))
-        If BLOCKS.Count <= sFrom Then Exit Sub
+        Dim sFrom As Integer
+        If Not Integer.TryParse(e(0), sFrom) Then Exit Sub
+        If BLOCKS.Count <= sFrom Or sFrom < 0 Then Exit Sub
         Dim objCenter As Vector2
         BLOK_CURRENT = sFrom
         ' Old spheres are removed first so only one block's corners are shown.

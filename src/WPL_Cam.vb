@@ -54,8 +54,8 @@ Module WPL_Cam
     Public Sub setCamera(ByVal e As GTA.ParameterCollection)
         Dim cp As Integer = 0
         If (e.Count > 0) Then
-            If Not IsNumeric(e(0)) Then Exit Sub
-            CAMERA_POS = Integer.Parse(e(0))
+            If Not Integer.TryParse(e(0), cp) Then Exit Sub
+            CAMERA_POS = cp
 
 
             debugThis("SETTING CAM TO " & e(0), "")

@@ -37,6 +37,7 @@ Module WPL_INIFile
         settings.SetValue("PUSH_POWER", "EDITOR", PUSH_POWER)
 
         settings.Save()
+        settings.Dispose()
     End Sub
 
     ''' <summary>
@@ -112,10 +113,12 @@ Module WPL_INIFile
         Else
             Return ""
         End If
+        settings.Load()
         Dim FOLDER As String = ""
 
         FILE_ = settings.GetValueString(InteriorName & "_FILE", "INTERIORS", "")
         FOLDER = settings.GetValueString(InteriorName & "_FOLDER", "INTERIORS", "")
+        settings.Dispose()
         Game.Console.Print("TRYING TO READ: " & FILE_)
         Return Game.InstallFolder & FOLDER & FILE_
 

@@ -381,7 +381,7 @@ Module WPL_InOut
 
         'with file locking
         Dim sW As StreamWriter = File.AppendText(Game.InstallFolder & "\scripts\placement\txt.txt")
-        Dim fs As FileStream = File.Open(filename, FileMode.Open)
+        Dim fs As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Try
             Dim br As BinaryReader = New BinaryReader(fs)
             Try
@@ -782,8 +782,6 @@ Module WPL_InOut
             End If
 
 
-            tt &= CStr(Instance.Unknown1) & ", "
-
             tt &= CStr(Instance.PositionX) & ", "
             tt &= CStr(Instance.PositionY) & ", "
             tt &= CStr(Instance.PositionZ) & ", "
@@ -792,6 +790,7 @@ Module WPL_InOut
             tt &= CStr(Instance.RotationY) & ", "
             tt &= CStr(Instance.RotationZ) & ", "
             tt &= CStr(Instance.RotationW) & ", "
+            tt &= CStr(Instance.Unknown1) & ", "
 
 
             tt &= CStr(Instance.LOD_Index) & ", "
@@ -803,9 +802,9 @@ Module WPL_InOut
         Next
 
         Dim dateNow As DateTime = DateTime.Now
-        ' Colons keep the date free of commas, so it stays a single field. hh is the 12-hour
+        ' Colons keep the date free of commas, so it stays a single field. HH is the 24-hour
         ' clock.
-        Dim dateT As String = dateNow.ToString("yyyy:MM:dd:hh:mm:ss")
+        Dim dateT As String = dateNow.ToString("yyyy:MM:dd:HH:mm:ss")
 
         strBLOK = FILE_NAME & ", " & WPL_Editor.CURRENT_AUTHOR & ", " & dateT & ", 128, 0, unknown" & ControlChars.CrLf
         strBLOK &= "unknown, " & WPL_Editor.CURRENT_AUTHOR & ", " & dateT & ", 7, 0, " _
@@ -1105,8 +1104,9 @@ Module WPL_InOut
             tempInt = New Integer(0) {}
             tempInt(0) = ist.Unknown2
             Buffer.BlockCopy(tempInt, 0, wplBytes, 68 + 48 * j + 40, 4)
-            tempFloat = New Single() {ist.Unknown3}
-            Buffer.BlockCopy(tempFloat, 0, wplBytes, 68 + 48 * j + 44, 4)
+            tempInt = New Integer(0) {}
+            tempInt(0) = ist.Unknown3
+            Buffer.BlockCopy(tempInt, 0, wplBytes, 68 + 48 * j + 44, 4)
             base = 68 + 48 * j + 48
             j += 1
         End While
@@ -1186,7 +1186,7 @@ Module WPL_InOut
 
         Public Unknown2 As Integer
 
-        Public Unknown3 As Single
+        Public Unknown3 As Integer
 
         Public Sub New()
         End Sub

@@ -245,20 +245,20 @@ Module WPL_Mouse
                 If Game.IsKeyPressed(KEY_ROTATION_MODIFIER_Y) Then
                     rotate_Up_2 = New Vector3(0, ROTATION_ANGLE, 0)
                     If getSelfRotation.Y - ROTATION_ANGLE <= -180.0F Then
-                        rotate_Up_2 = New Vector3(0, -180.0F + getSelfRotation.Y - ROTATION_ANGLE, 0)
+                        rotate_Up_2 = New Vector3(0, -180.0F - getSelfRotation.Y + ROTATION_ANGLE, 0)
                     End If
                 ElseIf Game.IsKeyPressed(KEY_ROTATION_MODIFIER_X) Then
                     rotate_Up_2 = New Vector3(ROTATION_ANGLE, 0, 0)
                     If getSelfRotation.X - ROTATION_ANGLE <= -180.0F Then
-                        rotate_Up_2 = New Vector3(-180.0F + getSelfRotation.X - ROTATION_ANGLE, 0, 0)
+                        rotate_Up_2 = New Vector3(-180.0F - getSelfRotation.X + ROTATION_ANGLE, 0, 0)
                     End If
                 End If
 
                 getSelfRotation -= rotate_Up_2
 
-                ' A heading below 0 becomes 180 minus ROTATION_ANGLE, so 10 - 15 gives 165.
+                ' A heading below 0 becomes 360 minus ROTATION_ANGLE, so 10 - 15 gives 345.
                 If getSelfHeading - ROTATION_ANGLE < 0.0F Then
-                    getSelfHeading = 180.0F - ROTATION_ANGLE
+                    getSelfHeading = 360.0F - ROTATION_ANGLE
                 Else
                     getSelfHeading -= ROTATION_ANGLE
                 End If

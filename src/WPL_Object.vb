@@ -150,7 +150,7 @@ Public Module WPL_Object
         If Name = "" Then Name = OBJ_MODEL
         tWidth = New Native.Pointer(GetType(Integer))
         If Position IsNot Nothing And modelHash = 0 Then
-            TEMP_OBJ = GTA.World.CreateObject(modelHash, New Vector3(Position.X, Position.Y, Position.Z))
+            TEMP_OBJ = GTA.World.CreateObject(OBJ_MODEL, New Vector3(Position.X, Position.Y, Position.Z))
         ElseIf Position Is Nothing And modelHash = 0 Then
             If OBJ_MODEL = "" Then
                 TEMP_OBJ = World.CreateObject(obj_hash, EDITED_POS)
@@ -222,7 +222,7 @@ Public Module WPL_Object
             ' inst gets an entry only when it is exactly one behind OBJECTS, which keeps the two
             ' aligned.
             If inst.Count = OBJECTS.Count - 1 Then
-                inst.Add(fillInstance(modelHash, Position.X, Position.Y, Position.Z, Position.X, Rotation.Y, Rotation.Z, Rotation.W, "384", "-1", "-1", "-1"))
+                inst.Add(fillInstance(modelHash, Position.X, Position.Y, Position.Z, Rotation.X, Rotation.Y, Rotation.Z, Rotation.W, "384", "-1", "-1", "-1"))
             End If
             retVal = True
         End If
@@ -245,6 +245,7 @@ Public Module WPL_Object
                 If TEMP_HEAD.Count > ID Then TEMP_HEAD.RemoveAt(ID)
                 START_POS.RemoveAt(ID)
                 START_ROT.RemoveAt(ID)
+                If OBJ_ROTATION.Count > ID Then OBJ_ROTATION.RemoveAt(ID)
 
                 ' Removal shifts later indices, so any stored multi-selection would point at the
                 ' wrong objects.
@@ -286,13 +287,15 @@ Public Module WPL_Object
         If Not Game.Exists(OBJECTS(SELECTED)) Then Return
         For Each selID In SELECTED_OBJECTS
             If OBJ_POS.Count > selID Then
-                OBJECTS(selID).FreezePosition = True
-                OBJECTS(selID).Collision = True
+                If Game.Exists(OBJECTS(selID)) Then
+                    OBJECTS(selID).FreezePosition = True
+                    OBJECTS(selID).Collision = True
 
-                Native.Function.Call("FREEZE_OBJECT_POSITION", OBJECTS(selID), 1)
-                Native.Function.Call("SET_OBJECT_DYNAMIC", OBJECTS(selID), False)
-                debugThis("FROZEN", "")
-                COLORS(selID) = Drawing.Color.Red
+                    Native.Function.Call("FREEZE_OBJECT_POSITION", OBJECTS(selID), 1)
+                    Native.Function.Call("SET_OBJECT_DYNAMIC", OBJECTS(selID), False)
+                    debugThis("FROZEN", "")
+                    COLORS(selID) = Drawing.Color.Red
+                End If
             End If
         Next
     End Sub

@@ -42,9 +42,8 @@ Module WPL_Search
             b_replacement_list = System.IO.File.AppendText(Game.InstallFolder & "\scripts\placement\txt.txt")
         End If
         Dim WPL_TEMP_ITEM As New Collection(Of String)
-        ' File.Open with only a mode opens for read and write with no sharing, so the file
-        ' must be writable and not held open elsewhere.
-        Dim fs As System.IO.FileStream = System.IO.File.Open(filename, System.IO.FileMode.Open)
+        ' The file is opened for reading only and shared, so it may be read-only or open elsewhere.
+        Dim fs As System.IO.FileStream = System.IO.File.Open(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
         Try
             Dim br As New System.IO.BinaryReader(fs)
             Try
@@ -241,12 +240,13 @@ Module WPL_Search
                             WPL_DATA.Cars.Add(tmpParked)
                         End If
                         If INIT_BLOK_DATABASE Then
-                            ' counter is not advanced in this loop, so it is zero here only
-                            ' when the INST loop read no records.
+                            ' counter counts the records read so far, so it is zero here only
+                            ' for the first car of a file with no INST records.
                             If counter = 0 Then
                                 initBLOK(tmpParked, BLOK_tmp)
                             End If
                             BLOK_tmp = resizeBLOK(tmpParked, BLOK_tmp)
+                            counter = counter + 1
                         End If
                         If SEARCH_VALID Then
                             PARKEDCARS_IN_FILE.Add(tmpParked)
@@ -273,7 +273,7 @@ Module WPL_Search
             End Try
         Finally
             fs.Close()
-            If SHADOW_COPY = False And INIT_BLOK_DATABASE = False Then
+            If SHADOW_COPY = False Then
                 b_replacement_list.Close()
             End If
         End Try

@@ -152,8 +152,8 @@ Module WPL_Vehicle
     Public Function addVehicle(Optional Position As Vector3 = Nothing, Optional Rotation As Quaternion = Nothing, Optional modelHash As Integer = Nothing, Optional Name As String = "") As Boolean
         ' Name selects the model. modelHash is only written to the export record.
         Dim V As Vehicle = World.CreateVehicle(Name, Position)
-        V.RotationQuaternion = Rotation
         If Game.Exists(V) Then
+            V.RotationQuaternion = Rotation
             VEH_MODELS.Add(Name)
             VEH_POS.Add(Position)
             VEHICLES.Add(V)

@@ -156,13 +156,17 @@ Public Class FileAndSearchTests
 
         Assert.DoesNotContain("error", output)
         Assert.StartsWith("bm_bench,100,109.7", File.ReadAllLines(game.FilePath("scripts\placement\_TEMP_PLACMENT"))(1))
-        Assert.Contains("bm_bench, 384, 100, 109.7", File.ReadAllText(game.FilePath("pc\data\maps\_TEMP_PLACMENT.ipl")))
+        Assert.Contains("bm_bench, 100, 109.799, 0, 0, 0, 0, 1, 384, -1, -1, -1", File.ReadAllText(game.FilePath("pc\data\maps\_TEMP_PLACMENT.ipl")))
         Using r As New BinaryReader(File.OpenRead(game.FilePath("pc\data\maps\_TEMP_PLACMENT.wpl")))
             Assert.Equal({3, 1}, {r.ReadInt32(), r.ReadInt32()})
             r.BaseStream.Position = 68
             Assert.Equal({100.0F, 109.8F, 0F, 0F, 0F, 0F, 1.0F}, Enumerable.Range(0, 7).Select(Function(i) CSng(Math.Round(r.ReadSingle(), 1))).ToArray())
             Assert.Equal(-351473711, r.ReadInt32()) ' the model-name hash of bm_bench
+            Assert.Equal({384, -1, -1, -1}, {r.ReadInt32(), r.ReadInt32(), r.ReadInt32(), r.ReadInt32()})
         End Using
+        ' The exported .ipl loads back at the same place.
+        File.Copy(game.FilePath("pc\data\maps\_TEMP_PLACMENT.ipl"), game.FilePath("scripts\placement\placed.ipl"))
+        Assert.Contains("world: created bm_bench at (100, 109.799, 0)", game.Run("tick 1", "file placed.ipl", "key F2", "tick 3"))
 
         output = game.Run("tick 1", "key F2", "tick 3", "key F2", "tick 1", "hold N", "tick 1", "release N",
                           "key F2", "tick 1", "hold Y", "tick 1", "release Y", "tick 3")

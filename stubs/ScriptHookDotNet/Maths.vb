@@ -15,7 +15,7 @@ Namespace GTA
             Me.Z = z
         End Sub
 
-        Friend ReadOnly Property Length As Single
+        Public ReadOnly Property Length As Single
             Get
                 Return CSng(Math.Sqrt(X * X + Y * Y + Z * Z))
             End Get

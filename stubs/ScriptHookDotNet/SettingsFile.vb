@@ -17,11 +17,9 @@ Namespace GTA
             path = filePath
         End Sub
 
-        ''' <summary>Opens and reads the file; a missing file gives empty settings.</summary>
+        ''' <summary>Opens the file without reading it: Load reads it, and a missing file gives empty settings.</summary>
         Public Shared Function Open(ByVal filePath As String) As SettingsFile
-            Dim settings As New SettingsFile(filePath)
-            settings.Load()
-            Return settings
+            Return New SettingsFile(filePath)
         End Function
 
         Public Sub Load()
