@@ -43,10 +43,10 @@ Public Class DrawString
     ''' 1280-wide screen gives 640.
     ''' </summary>
     Public Shared Function ScreenPercentToScreen(X As Single, Y As Single) As Size
-        Dim division As Single = CSng(Game.Resolution.Width / 100.0)
+        Dim width As Single = CSng(Game.Resolution.Width / 100.0)
         Dim height As Single = CSng(Game.Resolution.Height / 100.0)
         Return New Size With { _
-            .Width = CInt((X * division) * 100.0F), _
+            .Width = CInt((X * width) * 100.0F), _
             .Height = CInt((Y * height) * 100.0F) _
         }
     End Function
@@ -58,11 +58,11 @@ Public Class DrawString
     ''' </summary>
     Public Shared Function ScreenPositionToScreenPercent(X As Integer, Y As Integer) As Vector2
 
-        Dim division As Single = CSng(Game.Resolution.Width / 100.0)
-        Dim heigth As Single = CSng(Game.Resolution.Height / 100.0)
+        Dim width As Single = CSng(Game.Resolution.Width / 100.0)
+        Dim height As Single = CSng(Game.Resolution.Height / 100.0)
         Return New Vector2 With { _
-            .X = CSng(X / division / 100.0F), _
-            .Y = CSng(Y / heigth / 100.0F) _
+            .X = CSng(X / width / 100.0F), _
+            .Y = CSng(Y / height / 100.0F) _
         }
     End Function
 
@@ -120,26 +120,26 @@ Public Class DrawString
         End If
         ' The width is a screen fraction. Below it is used for the box size and to shift
         ' uncentred text left by half its width.
-        Dim num As Single = [Function].Call(Of Single)("GET_STRING_WIDTH_WITH_STRING", New Parameter() {"STRING", Text})
+        Dim textWidth As Single = [Function].Call(Of Single)("GET_STRING_WIDTH_WITH_STRING", New Parameter() {"STRING", Text})
         If Background Then
             Dim sctopc2 As Vector2 = ScreenPositionToScreenPercent(PositionX, PositionY)
             ' Text must not be Nothing when Background is on. The '~' segment count plus one
             ' sets the downward offset, so "a~n~b" gives 4.
-            Dim num2 As Integer = Text.Split(New Char() {"~"c}).Count() + 1
+            Dim segments As Integer = Text.Split(New Char() {"~"c}).Count() + 1
             ' A set Rectangle is in thousandths of the screen, so a width of 200 becomes 0.2.
             If Rectangle.Width > 0.0F Then
-                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 75.0F) * num2, Rectangle.Width / 1000.0F, Rectangle.Height / 1000.0F, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
+                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 75.0F) * segments, Rectangle.Width / 1000.0F, Rectangle.Height / 1000.0F, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
             Else
                 ' Without a Rectangle, the box is the text width plus 2% plus 0.05, and its
                 ' height scales with LineCount. A LineCount of 0 gives a box with no height.
-                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 100.0F) * num2, num + num / 100.0F * 2.0F + 0.05, TextScaleHeight / 6.0F * LineCount, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
+                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 100.0F) * segments, textWidth + textWidth / 100.0F * 2.0F + 0.05, TextScaleHeight / 6.0F * LineCount, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
             End If
         End If
 
         If CentreText Then
             [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", sctopc.X, sctopc.Y, "STRING", Text)
         Else
-            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", sctopc.X - (num / 2.0F), sctopc.Y, "STRING", Text)
+            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", sctopc.X - (textWidth / 2.0F), sctopc.Y, "STRING", Text)
         End If
         pos = Nothing
         sctopc = Nothing

@@ -15,15 +15,15 @@ Public Class Graphics
             If WPL_Editor.OBJECTS.Count > index Then
                 ' The checkpoint size is the largest model dimension, so a 2 x 5 x 1 model gets a
                 ' size of 5.
-                Dim coords As Single = WPL_Editor.OBJECTS(index).Model.GetDimensions().Y
-                If WPL_Editor.OBJECTS(index).Model.GetDimensions().X > coords Then
-                    coords = WPL_Editor.OBJECTS(index).Model.GetDimensions().X
+                Dim size As Single = WPL_Editor.OBJECTS(index).Model.GetDimensions().Y
+                If WPL_Editor.OBJECTS(index).Model.GetDimensions().X > size Then
+                    size = WPL_Editor.OBJECTS(index).Model.GetDimensions().X
                 End If
-                If WPL_Editor.OBJECTS(index).Model.GetDimensions().Z > coords Then
-                    coords = WPL_Editor.OBJECTS(index).Model.GetDimensions().Z
+                If WPL_Editor.OBJECTS(index).Model.GetDimensions().Z > size Then
+                    size = WPL_Editor.OBJECTS(index).Model.GetDimensions().Z
                 End If
 
-                [Function].Call("DRAW_CHECKPOINT", New Parameter() {WPL_Editor.OBJECTS(index).Position.X, WPL_Editor.OBJECTS(index).Position.Y, WPL_Editor.OBJECTS(index).Position.Z, coords, 255, 255, 255})
+                [Function].Call("DRAW_CHECKPOINT", New Parameter() {WPL_Editor.OBJECTS(index).Position.X, WPL_Editor.OBJECTS(index).Position.Y, WPL_Editor.OBJECTS(index).Position.Z, size, 255, 255, 255})
             End If
         Next
     End Sub

@@ -341,9 +341,9 @@ Public Class Main
         Next
         IO.File.AppendAllLines(Game.InstallFolder & "\scripts\placement\" & WPL_InOut.FILE_NAME, {"end"})
 
-        WPL_InOut.pt.header = 3
+        WPL_InOut.wplHeader.header = 3
         ' instCount follows inst.Count, not the number of objects that were written.
-        WPL_InOut.pt.instCount = WPL_InOut.inst.Count
+        WPL_InOut.wplHeader.instCount = WPL_InOut.inst.Count
 
         Game.Console.Print("XX4")
         ' The binary file is written only when WPL_EXPORT is set. The plain IPL is written on
@@ -437,7 +437,7 @@ Public Class Main
 
     End Sub
 
-    Private Sub Class1_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub Main_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
 
 
         'play radio
@@ -767,7 +767,7 @@ Public Class Main
 
     End Sub
 
-    Private Sub Class1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+    Private Sub Main_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
 
         ' Shots are spaced at least bulletDelay ms apart. The target is the right-mouse point if
         ' the button is down, otherwise the selected object unless R is held, otherwise

@@ -32,10 +32,10 @@ Public Class ScriptInfo : Inherits Script
     ''' </summary>
     Public Sub showHelpMessage(ByVal e As ParameterCollection)
         If e.Count = 1 Then
-            Dim TemIndex As Integer
-            If Integer.TryParse(e(0), TemIndex) Then
-                If helpStrings IsNot Nothing AndAlso TemIndex + 1 < helpStrings.Length And TemIndex >= 0 Then
-                    CURRENT_HELP = TemIndex
+            Dim tipIndex As Integer
+            If Integer.TryParse(e(0), tipIndex) Then
+                If helpStrings IsNot Nothing AndAlso tipIndex + 1 < helpStrings.Length And tipIndex >= 0 Then
+                    CURRENT_HELP = tipIndex
                     HELP_LAST_TIME = 0
                     LAST_TIME_USER_INPUT = 0
                 End If

@@ -55,10 +55,10 @@ Public Class SearchControl
                 Exit Sub
             End If
             Dim filename As String = IO.Path.GetFileName(currentFileName)
-            Dim moveName As String = filename.Substring(0, filename.LastIndexOf("."))
+            Dim blokName As String = filename.Substring(0, filename.LastIndexOf("."))
 
             If INIT_BLOK_DATABASE Then
-                debugThis("Creating world database. Reading..." & moveName, "")
+                debugThis("Creating world database. Reading..." & blokName, "")
             End If
 
             ' currentFile only advances in this branch, so while SEARCH_STATE is True the same

@@ -180,11 +180,11 @@ Module WPL_BLOK
             Exit Sub
         End If
         Game.Console.Print("BLOCKS: " & BLOCKS.Count)
-        Dim sFrom As Integer
-        If Not Integer.TryParse(e(0), sFrom) Then Exit Sub
-        If BLOCKS.Count <= sFrom Or sFrom < 0 Then Exit Sub
-        Dim objCenter As Vector2
-        BLOK_CURRENT = sFrom
+        Dim blockIndex As Integer
+        If Not Integer.TryParse(e(0), blockIndex) Then Exit Sub
+        If BLOCKS.Count <= blockIndex Or blockIndex < 0 Then Exit Sub
+        Dim firstCorner As Vector2
+        BLOK_CURRENT = blockIndex
         ' Old spheres are removed first so only one block's corners are shown.
         If SPHERES.Count > 0 Then
             For Each s As Integer In SPHERES
@@ -194,27 +194,27 @@ Module WPL_BLOK
             
         End If
 
-        objCenter = New Vector2(BLOCKS(sFrom).X1, BLOCKS(sFrom).Y1)
+        firstCorner = New Vector2(BLOCKS(blockIndex).X1, BLOCKS(blockIndex).Y1)
         
         ' The camera is only moved when it is more than 50 units from corner 1 on the X/Y plane.
-        If Vector2.Distance(New Vector2(Game.CurrentCamera.Position.X, Game.CurrentCamera.Position.Y), objCenter) > 50 Then
-            Dim tPos As New Vector3(objCenter.X, objCenter.Y, 50)
+        If Vector2.Distance(New Vector2(Game.CurrentCamera.Position.X, Game.CurrentCamera.Position.Y), firstCorner) > 50 Then
+            Dim tPos As New Vector3(firstCorner.X, firstCorner.Y, 50)
             WPL_Cam.teleportCamToObject(tPos.ToGround)
         End If
         ' WPL_USED is read by block index and only when it has that many entries.
-        If WPL_USED.Count > sFrom Then debugThis("SHOWING : " & WPL_USED(sFrom), "")
+        If WPL_USED.Count > blockIndex Then debugThis("SHOWING : " & WPL_USED(blockIndex), "")
 
         ' The spheres sit at the ground height under the camera, coloured green, red, blue and
         ' white for corners 1 to 4.
-        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(sFrom).X1, BLOCKS(sFrom).Y1, Game.CurrentCamera.Position.ToGround.Z, 0.5, 0, 255, 0))
+        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(blockIndex).X1, BLOCKS(blockIndex).Y1, Game.CurrentCamera.Position.ToGround.Z, 0.5, 0, 255, 0))
 
-        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(sFrom).X2, BLOCKS(sFrom).Y2, Game.CurrentCamera.Position.ToGround.Z, 0.5, 255, 0, 0))
+        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(blockIndex).X2, BLOCKS(blockIndex).Y2, Game.CurrentCamera.Position.ToGround.Z, 0.5, 255, 0, 0))
 
-        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(sFrom).X3, BLOCKS(sFrom).Y3, Game.CurrentCamera.Position.ToGround.Z, 0.5, 0, 0, 255))
+        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(blockIndex).X3, BLOCKS(blockIndex).Y3, Game.CurrentCamera.Position.ToGround.Z, 0.5, 0, 0, 255))
 
-        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(sFrom).X4, BLOCKS(sFrom).Y4, Game.CurrentCamera.Position.ToGround.Z, 0.5, 255, 255, 255))
+        SPHERES.Add(Native.Function.Call(Of Integer)("ADD_SPHERE", BLOCKS(blockIndex).X4, BLOCKS(blockIndex).Y4, Game.CurrentCamera.Position.ToGround.Z, 0.5, 255, 255, 255))
 
-        debugThis("BLOK " & sFrom & " VISIBLE", "")
+        debugThis("BLOK " & blockIndex & " VISIBLE", "")
 
 
     End Sub

@@ -475,7 +475,7 @@ Module WPL_Commands
                         Dim _zPos As Single = 0
                         Dim _coord As Vector3
 
-                        Dim _Neg As Vector3
+                        Dim _direction As Vector3
 
                         Dim _randomDistance As Single
 
@@ -526,9 +526,9 @@ Module WPL_Commands
                             ' range of 2 to 10.
                             _randomDistance = getRandomIntegerInRange(_objDimensionMax, BRUSH_SIZE / 2)
 
-                            _Neg = New Vector3(_xPos, _yPos, _zPos)
+                            _direction = New Vector3(_xPos, _yPos, _zPos)
 
-                            _coord = EDITED_POS + (_Neg * _randomDistance)
+                            _coord = EDITED_POS + (_direction * _randomDistance)
 
                             _coord = _coord.ToGround()
 
@@ -619,7 +619,7 @@ Module WPL_Commands
 
                     If Game.Exists(WEB_CAM) Then
                         If WEB_CAM.isActive Then
-                            Dim _previous As Single = 0.0F
+                            Dim _distance As Single = 0.0F
 
                             Dim _cameraPos As Vector3 = Game.CurrentCamera.Position
                             Dim _tempFinalPos As Vector3
@@ -637,16 +637,16 @@ Module WPL_Commands
                             ' 50 m up gives 5 m steps, so a CAM_TO_GROUND_DISTANCE of 500 allows
                             ' about 100 samples. If no sample hits, EDITED_POS keeps its previous
                             ' value.
-                            While Not _previous >= CAM_TO_GROUND_DISTANCE
+                            While Not _distance >= CAM_TO_GROUND_DISTANCE
 
-                                _tempFinalPos = WEB_CAM.Position + (WEB_CAM.Direction * _previous)
+                                _tempFinalPos = WEB_CAM.Position + (WEB_CAM.Direction * _distance)
 
                                 Dim _difference As Single = Game.CurrentCamera.Position.Z - Game.CurrentCamera.Position.ToGround.Z
                                 ' NEW_POINT is already true here, so returning with the camera at
                                 ' or below ground skips the search for the rest of this key press.
                                 If _difference <= 0 Then Return
 
-                                Dim _smalldifference As Single = _difference / 10
+                                Dim _step As Single = _difference / 10
 
                                 ' A sample counts as a hit when it lies within 1 m of the ground.
                                 ' Above 10 m that is enough. Lower down the tolerance shrinks to a
@@ -655,19 +655,19 @@ Module WPL_Commands
 
                                     If _difference > 10.0F Then
                                         EDITED_POS = _tempFinalPos.ToGround()
-                                        debugThis("GROUND POSITION AT " & _previous & " METERS " & _difference, "")
+                                        debugThis("GROUND POSITION AT " & _distance & " METERS " & _difference, "")
                                         Exit While
                                     Else
                                         If _tempFinalPos.DistanceTo(_tempFinalPos.ToGround) < _difference / 10.0F Then
 
 
                                             EDITED_POS = _tempFinalPos.ToGround()
-                                            debugThis("GROUND PRECISE POSITION AT " & _previous & " METERS " & _difference, "")
+                                            debugThis("GROUND PRECISE POSITION AT " & _distance & " METERS " & _difference, "")
                                             Exit While
                                         End If
                                     End If
                                 End If
-                                _previous += _smalldifference
+                                _distance += _step
                             End While
 
                             ' This is updated even when the search found nothing, so it can hold

@@ -18,21 +18,21 @@ Public Class WPL_Graphics : Inherits Script
 
         If SELECTED_OBJECTS.Count = 0 Then Exit Sub
 
-        For Each an As Integer In SELECTED_OBJECTS
-            If OBJ_POS.Count > an Then
+        For Each index As Integer In SELECTED_OBJECTS
+            If OBJ_POS.Count > index Then
 
 
-                Dim farClip As Single = MODEL_DIMENSIONS(an).Y
-                If MODEL_DIMENSIONS(an).X > farClip Then
-                    farClip = MODEL_DIMENSIONS(an).X
+                Dim size As Single = MODEL_DIMENSIONS(index).Y
+                If MODEL_DIMENSIONS(index).X > size Then
+                    size = MODEL_DIMENSIONS(index).X
                 End If
-                If MODEL_DIMENSIONS(an).Z > farClip Then
-                    farClip = MODEL_DIMENSIONS(an).Z
+                If MODEL_DIMENSIONS(index).Z > size Then
+                    size = MODEL_DIMENSIONS(index).Z
                 End If
 
 
-                [Function].Call("DRAW_CHECKPOINT", OBJECTS(an).Position.X, OBJECTS(an).Position.Y, OBJECTS(an).Position.Z, _
-                         farClip, CType(255, Integer), CType(255, Integer), CType(255, Integer))
+                [Function].Call("DRAW_CHECKPOINT", OBJECTS(index).Position.X, OBJECTS(index).Position.Y, OBJECTS(index).Position.Z, _
+                         size, CType(255, Integer), CType(255, Integer), CType(255, Integer))
 
             End If
 

@@ -12,7 +12,7 @@ Module WPL_InOut
     ''' </summary>
     Public FILE_NAME As String = "_TEMP_PLACMENT"       'The name of the current modified file. This file is used for easy-load mechanism
     Public inst As Collection(Of Instance) = New Collection(Of Instance)    'list of instance
-    Public pt As ptrx = New ptrx     'binary file header
+    Public wplHeader As WPLFileHeader = New WPLFileHeader     'binary file header
     Public CURRENT_FOLDER As String = "commercial"          'the name of the folder to grab files to search or export to
     Public ROOT_FOLDER As String = "props"              'similar as above, the props folder in this case
     Public instanceTest As Instance = New Instance          'this variable is used for do what?
@@ -366,7 +366,7 @@ Module WPL_InOut
         'So if we reach that far, the file definitely exists
         inst.Clear()
 
-        Dim dist As Single = 0.0F
+        Dim foundCount As Single = 0.0F
         Dim filenameS As String = IO.Path.GetFileName(filename)
         ' Keeps the name without folder or extension, so "...\abc.wpl" gives "abc". A name with no
         ' "." makes Substring throw.
@@ -375,7 +375,7 @@ Module WPL_InOut
         Dim blokstring As String = ""
         Dim instList As Collection(Of Instance) = New Collection(Of Instance)
         Dim tBLOK As BLOK = New BLOK(0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F)
-        Dim lastDat As Integer = 0
+        Dim recordIndex As Integer = 0
         Dim lastFile As String = ""
 
 
@@ -385,15 +385,15 @@ Module WPL_InOut
         Try
             Dim br As BinaryReader = New BinaryReader(fs)
             Try
-                pt.header = br.ReadInt32()      'a word of FEATFACE 
-                pt.instCount = br.ReadInt32()           'amount of instances in the file
+                wplHeader.header = br.ReadInt32()      'a word of FEATFACE 
+                wplHeader.instCount = br.ReadInt32()           'amount of instances in the file
                 br.ReadBytes(4)            'word of 00000000000, unused
-                pt.garageCount = br.ReadInt32()     'amount of garage, unknown in what mode
-                pt.ParkedCars = br.ReadInt32()      'amount of parked cars if using old censored versions of WPL
+                wplHeader.garageCount = br.ReadInt32()     'amount of garage, unknown in what mode
+                wplHeader.ParkedCars = br.ReadInt32()      'amount of parked cars if using old censored versions of WPL
                 br.ReadBytes(48)       'bunch of zeroes
 
                 'looping through all instances. if the hash instance equals to the model needed to be found, an instance is created and stored in the list
-                While br.BaseStream.Position < (68 + 48 * pt.instCount)
+                While br.BaseStream.Position < (68 + 48 * wplHeader.instCount)
                     Dim ist As Instance = New Instance      'this keeps creating new instances every time, otherwise very useless except for highest instance. it will keep all found instances in the database but the previous always is no longer good
                     'collecting the values
                     ist.PositionX = br.ReadSingle()
@@ -412,14 +412,14 @@ Module WPL_InOut
                     ist.Unknown3 = br.ReadInt32()
 
                     Dim tPos As GTAVector.GTAVector3 = New GTAVector.GTAVector3(ist.PositionX, ist.PositionY, ist.PositionZ)
-                    Dim passesHash As Boolean = False
+                    Dim passes As Boolean = False
 
                     ' In database mode no record passes. The file is only scanned to grow tBLOK to
                     ' the bounds of all its records.
                     If (INIT_BLOK_DATABASE = True) Then
                         'init blok first before process
-                        If lastDat = 0 Then
-                            ' lastDat is 0 only for the first record. Seeding all four corners
+                        If recordIndex = 0 Then
+                            ' recordIndex is 0 only for the first record. Seeding all four corners
                             ' from it keeps the zero corners of the blank BLOK out of the bounds.
                             initBLOK(ist, tBLOK)
 
@@ -437,9 +437,9 @@ Module WPL_InOut
                         ' searches the hash is 0, so only the position test decides. For a model
                         ' search, every record within Distance also passes, whatever its model.
                         If ist.Hash = hash Then
-                            passesHash = True
+                            passes = True
                         Else
-                            passesHash = False
+                            passes = False
                         End If
 
                         'check by distance
@@ -457,25 +457,25 @@ Module WPL_InOut
                             ' whenever inBLOK is True.
                             Dim inpos As Boolean = WPL_BLOK.checkBLOKArea(WPL_InOut.BLOCKS(WPL_BLOK.BLOK_CURRENT), tPos)
                             If inpos Then
-                                passesHash = True
+                                passes = True
                             End If
 
                         ElseIf distPos <= Distance Then
-                            passesHash = True
+                            passes = True
 
                         End If
 
                     End If
 
-                    If passesHash Then
+                    If passes Then
                         'JUST INCLUDES ALL ITEMS IN BLOK REGARDLESS OF HASH
 
                         FOUND_WPL_ITEMS.Add(ist)
                         instList.Add(ist)   'push into instance array
                         If SHADOW_COPY Then
-                            ' lastDat is the record's position in the file, so the dictionary
+                            ' recordIndex is the record's position in the file, so the dictionary
                             ' entry for record n must sit at index n.
-                            Dim modelName As String = getShadowModelName(filenameW, lastDat)
+                            Dim modelName As String = getShadowModelName(filenameW, recordIndex)
                             If modelName <> "" Then
                                 ' A numeric name cannot be used as a model name, so it is dropped
                                 ' and no shadow copy is made.
@@ -501,16 +501,16 @@ Module WPL_InOut
                         ' The text report is written only when nothing is hidden, grabbed or
                         ' copied.
                         If (SHADOW_COPY = False And HIDE_ONLY = False And GRAB_ONLY = False) Then
-                            sW.WriteLine("# " & filenameW & " : " & getShadowModelName(filenameW, lastDat) & " = " & ist.Hash & " : " & tPos.X & "," & tPos.Y & "," & tPos.Z & " # Distance from search position: " & tPos.distanceTo(Position))
+                            sW.WriteLine("# " & filenameW & " : " & getShadowModelName(filenameW, recordIndex) & " = " & ist.Hash & " : " & tPos.X & "," & tPos.Y & "," & tPos.Z & " # Distance from search position: " & tPos.distanceTo(Position))
                         End If
 
                         'set last filename so I don't need to find out so much
                         lastFile = filenameW
 
-                        dist += 1
+                        foundCount += 1
                     End If
 
-                    lastDat += 1
+                    recordIndex += 1
                 End While
             Finally
                 br.Close()
@@ -539,15 +539,15 @@ Module WPL_InOut
             BLOK_SIGNATURE = "unknown, unknown, unknown"
         End If
 
-        If dist > 0 And WPL_Object.LOADING_OBJ.Count > 0 Then
+        If foundCount > 0 And WPL_Object.LOADING_OBJ.Count > 0 Then
             Game.DisplayText("You are editing: " & lastFile)
         End If
 
 
         SEARCH_STATE = False        'WPL search is complete
         WPL_FILE_SEARCH_COMPLETE = True
-        ' dist counts the passing records as a Single, and CInt returns that count.
-        Return CInt(dist)
+        ' foundCount counts the passing records as a Single, and CInt returns that count.
+        Return CInt(foundCount)
 
     End Function
 
@@ -653,8 +653,8 @@ Module WPL_InOut
                     Dim vec3 As GTAVector.GTAVector3 = New GTAVector.GTAVector3(ipl_items(1), ipl_items(2), ipl_items(3))
                     Dim quatz As Quaternion = New Quaternion(-ipl_items(4), -ipl_items(5), -ipl_items(6), CSng(ipl_items(7)))
 
-                    pt.header = 3
-                    pt.instCount = inst.Count
+                    wplHeader.header = 3
+                    wplHeader.instCount = inst.Count
                     WPL_Editor.SELECTED = WPL_Editor.OBJ_POS.Count - 1
 
 
@@ -1041,26 +1041,26 @@ Module WPL_InOut
         If inst.Count = 0 Then Exit Sub 'no need writing if no placements found
 
         'binary representation
-        Dim wplBytes As Byte() = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(pt) + 48 * (pt.instCount + 1)) {}
-        ' The buffer above uses Marshal.SizeOf(pt), which is 64 for sixteen Int32 fields, and VB
+        Dim wplBytes As Byte() = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(wplHeader) + 48 * (wplHeader.instCount + 1)) {}
+        ' The buffer above uses Marshal.SizeOf(wplHeader), which is 64 for sixteen Int32 fields, and VB
         ' array bounds are inclusive. For 2 instances it holds 64 + 48*3 + 1 = 209 bytes; the
         ' records fill 68 to 163 and the remaining bytes stay zero.
-        pt.ParkedCars = 0
+        wplHeader.ParkedCars = 0
         'in future, should write an else condition, but not today.
         Dim tempInt As Integer() = New Integer(0) {}
-        tempInt(0) = pt.header
+        tempInt(0) = wplHeader.header
         Buffer.BlockCopy(tempInt, 0, wplBytes, 0, 4)
         tempInt = New Integer(0) {}
-        tempInt(0) = pt.instCount
+        tempInt(0) = wplHeader.instCount
         Buffer.BlockCopy(tempInt, 0, wplBytes, 4, 4)
         tempInt = New Integer(0) {}
-        tempInt(0) = pt.unused1
+        tempInt(0) = wplHeader.unused1
         Buffer.BlockCopy(tempInt, 0, wplBytes, 8, 4)
         tempInt = New Integer(0) {}
-        tempInt(0) = pt.garageCount
+        tempInt(0) = wplHeader.garageCount
         Buffer.BlockCopy(tempInt, 0, wplBytes, 12, 4)
         tempInt = New Integer(0) {}
-        tempInt(0) = pt.ParkedCars
+        tempInt(0) = wplHeader.ParkedCars
         Buffer.BlockCopy(tempInt, 0, wplBytes, 16, 4)
 
 
@@ -1075,8 +1075,8 @@ Module WPL_InOut
         Dim j As Integer = 0
         Dim base As Integer = 0
 
-        ' pt.instCount drives this loop, so it must not exceed inst.Count or inst(j) throws.
-        While j < pt.instCount
+        ' wplHeader.instCount drives this loop, so it must not exceed inst.Count or inst(j) throws.
+        While j < wplHeader.instCount
             Dim ist As Instance = inst(j)
             Dim tempFloat As Single() = New Single() {ist.PositionX}
             Buffer.BlockCopy(tempFloat, 0, wplBytes, 68 + 48 * j, 4)
@@ -1111,7 +1111,7 @@ Module WPL_InOut
             j += 1
         End While
 
-        While j < pt.garageCount
+        While j < wplHeader.garageCount
             j += 1
         End While
         'and now write everything to file
@@ -1193,8 +1193,8 @@ Module WPL_InOut
     End Class
 
 
-    ' ptrx informations of the binary data file
-    Public Structure ptrx
+    ' WPLFileHeader: informations of the binary data file
+    Public Structure WPLFileHeader
         'the start
         Public header As Integer            '30 77 bc df (FEATFACE) 
         ''' <summary>

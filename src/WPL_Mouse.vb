@@ -189,24 +189,24 @@ Module WPL_Mouse
         EDITED_POS += movementVector
 
         If Not (Game.IsKeyPressed(KEY_BRUSH)) And Not (Game.IsKeyPressed(KEY_NEW_POINT)) Then
-            Dim getSelfHeading As Single = 0.0
-            Dim getSelfRotation As New Vector3
-            Dim getSelfQuaternion As New Quaternion
+            Dim selfHeading As Single = 0.0
+            Dim selfRotation As New Vector3
+            Dim selfQuaternion As New Quaternion
 
             If SEARCH_WPL_SECTION = WPLSections.Inst And OBJECTS.Count > SELECTED Then
-                getSelfHeading = OBJECTS(SELECTED).Heading
-                getSelfRotation = RotationToDirection(OBJECTS(SELECTED).Rotation)
-                getSelfQuaternion = OBJECTS(SELECTED).RotationQuaternion
+                selfHeading = OBJECTS(SELECTED).Heading
+                selfRotation = RotationToDirection(OBJECTS(SELECTED).Rotation)
+                selfQuaternion = OBJECTS(SELECTED).RotationQuaternion
 
-                Dim rotationVector3 As Vector3 = QuaternionToEuler_new(getSelfQuaternion)
-                getSelfRotation = rotationVector3
+                Dim rotationVector3 As Vector3 = QuaternionToEuler_new(selfQuaternion)
+                selfRotation = rotationVector3
 
                 ' Rotation continues from the cached temp_rotation entry, so that cache must stay
                 ' in step with the object.
-                getSelfRotation = temp_rotation(SELECTED)
+                selfRotation = temp_rotation(SELECTED)
             ElseIf SEARCH_WPL_SECTION = WPLSections.ParkedCars And VEHICLES.Count > SELECTED Then
-                getSelfHeading = VEHICLES(SELECTED).Heading
-                getSelfRotation = VEHICLES(SELECTED).Rotation
+                selfHeading = VEHICLES(SELECTED).Heading
+                selfRotation = VEHICLES(SELECTED).Rotation
             End If
 
 
@@ -220,21 +220,21 @@ Module WPL_Mouse
                 ElseIf Game.IsKeyPressed(KEY_ROTATION_MODIFIER_X) Then
                     rotate_Up_ = New Vector3(ROTATION_ANGLE, 0, 0)
                     ' Keeps X below 180: X 170 with angle 15 gives a step of 5, ending at 175.
-                    If getSelfRotation.X + ROTATION_ANGLE >= 180.0F Then
-                        rotate_Up_ = New Vector3(getSelfRotation.X + ROTATION_ANGLE - 180.0F, 0, 0)
+                    If selfRotation.X + ROTATION_ANGLE >= 180.0F Then
+                        rotate_Up_ = New Vector3(selfRotation.X + ROTATION_ANGLE - 180.0F, 0, 0)
                     End If
                 End If
 
-                Dim oldRotation_ As Vector3 = getSelfRotation
+                Dim oldRotation_ As Vector3 = selfRotation
 
-                getSelfRotation += rotate_Up_
+                selfRotation += rotate_Up_
 
 
                 ' A heading past 360 restarts at ROTATION_ANGLE, so 350 + 15 gives 15.
-                If getSelfHeading + ROTATION_ANGLE > 360.0F Then
-                    getSelfHeading = ROTATION_ANGLE
+                If selfHeading + ROTATION_ANGLE > 360.0F Then
+                    selfHeading = ROTATION_ANGLE
                 Else
-                    getSelfHeading += ROTATION_ANGLE
+                    selfHeading += ROTATION_ANGLE
                 End If
 
                 IS_ROT_COMPLETE = False
@@ -244,23 +244,23 @@ Module WPL_Mouse
 
                 If Game.IsKeyPressed(KEY_ROTATION_MODIFIER_Y) Then
                     rotate_Up_2 = New Vector3(0, ROTATION_ANGLE, 0)
-                    If getSelfRotation.Y - ROTATION_ANGLE <= -180.0F Then
-                        rotate_Up_2 = New Vector3(0, -180.0F - getSelfRotation.Y + ROTATION_ANGLE, 0)
+                    If selfRotation.Y - ROTATION_ANGLE <= -180.0F Then
+                        rotate_Up_2 = New Vector3(0, -180.0F - selfRotation.Y + ROTATION_ANGLE, 0)
                     End If
                 ElseIf Game.IsKeyPressed(KEY_ROTATION_MODIFIER_X) Then
                     rotate_Up_2 = New Vector3(ROTATION_ANGLE, 0, 0)
-                    If getSelfRotation.X - ROTATION_ANGLE <= -180.0F Then
-                        rotate_Up_2 = New Vector3(-180.0F - getSelfRotation.X + ROTATION_ANGLE, 0, 0)
+                    If selfRotation.X - ROTATION_ANGLE <= -180.0F Then
+                        rotate_Up_2 = New Vector3(-180.0F - selfRotation.X + ROTATION_ANGLE, 0, 0)
                     End If
                 End If
 
-                getSelfRotation -= rotate_Up_2
+                selfRotation -= rotate_Up_2
 
                 ' A heading below 0 becomes 360 minus ROTATION_ANGLE, so 10 - 15 gives 345.
-                If getSelfHeading - ROTATION_ANGLE < 0.0F Then
-                    getSelfHeading = 360.0F - ROTATION_ANGLE
+                If selfHeading - ROTATION_ANGLE < 0.0F Then
+                    selfHeading = 360.0F - ROTATION_ANGLE
                 Else
-                    getSelfHeading -= ROTATION_ANGLE
+                    selfHeading -= ROTATION_ANGLE
                 End If
 
                 IS_ROT_COMPLETE = False 'we started to rotate
@@ -269,8 +269,8 @@ Module WPL_Mouse
             End If
 
 
-            Dim newRotationVector As New Vector3(getSelfRotation.X, getSelfRotation.Y, getSelfRotation.Z)
-            getSelfQuaternion = Quaternion.FromRotation(newRotationVector)
+            Dim newRotationVector As New Vector3(selfRotation.X, selfRotation.Y, selfRotation.Z)
+            selfQuaternion = Quaternion.FromRotation(newRotationVector)
 
             Dim speed_ As Single = 1.0
 
@@ -279,12 +279,12 @@ Module WPL_Mouse
                     If Game.Exists(OBJECTS(SELECTED)) Then
 
 
-                        temp_rotation(SELECTED) = getSelfRotation
+                        temp_rotation(SELECTED) = selfRotation
                         ' The heading is read before SET_OBJECT_ROTATION, so TEMP_HEAD holds the
                         ' value from before this step.
                         TEMP_HEAD(SELECTED) = OBJECTS(SELECTED).Heading
 
-                        [Function].Call("SET_OBJECT_ROTATION", OBJECTS(SELECTED), getSelfRotation.X, getSelfRotation.Y, getSelfRotation.Z)
+                        [Function].Call("SET_OBJECT_ROTATION", OBJECTS(SELECTED), selfRotation.X, selfRotation.Y, selfRotation.Z)
 
                         speed_ = OBJECTS(SELECTED).Model.GetDimensions.Y
                         If OBJECTS(SELECTED).Model.GetDimensions.X > speed_ Then
@@ -304,7 +304,7 @@ Module WPL_Mouse
 
                     ' Only the heading is applied to cars. X and Y wheel rotation is not written
                     ' back.
-                    VEHICLES(SELECTED).Heading = getSelfHeading
+                    VEHICLES(SELECTED).Heading = selfHeading
 
                     IS_ROT_COMPLETE = WPL_Dictionary.DICTIONARY_TEXT
                 Else

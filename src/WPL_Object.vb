@@ -110,8 +110,8 @@ Public Module WPL_Object
         If DISABLE_INTERIOR Then Return
         Dim RoomKey As Integer
         Dim interiorplace As Integer
-        Dim ActualInteriorID As Integer
-        Dim obfuscatedName As Integer
+        Dim ActualInteriorAddress As Integer
+        Dim interiorNameHash As Integer
         Dim ActualInteriorName As String
 
         Dim RoomKeyPtr As New Native.Pointer(GetType(Integer))
@@ -125,9 +125,9 @@ Public Module WPL_Object
             Game.Console.Print("IMPORTANT: To add objects to interiors you must export data to IDE or MLO+.")
             Native.Function.Call("ADD_OBJECT_TO_INTERIOR_ROOM_BY_KEY", TEMP_OBJ, interiorplace)
             Native.Function.Call("GET_INTERIOR_AT_COORDS", TEMP_OBJ.Position.X, TEMP_OBJ.Position.Y, TEMP_OBJ.Position.Z, ActualInteriorPTR)
-            ActualInteriorID = getInteriorAddress(ActualInteriorPTR.Value)
-            obfuscatedName = MemBiter.Functions.GetInt(316, ActualInteriorID)
-            ActualInteriorName = MLOHashToString(obfuscatedName)
+            ActualInteriorAddress = getInteriorAddress(ActualInteriorPTR.Value)
+            interiorNameHash = MemBiter.Functions.GetInt(316, ActualInteriorAddress)
+            ActualInteriorName = MLOHashToString(interiorNameHash)
             If ActualInteriorName <> "" Then
                 Game.Console.Print("INTERIOR NAME: : " & ActualInteriorName)
 

@@ -49,16 +49,16 @@ Module WPL_Search
             Try
                 ' The header is 68 bytes: five Int32 fields plus 4 and 48 skipped bytes. The
                 ' INST array starts right after it.
-                pt.header = br.ReadInt32()
-                pt.instCount = br.ReadInt32()
+                wplHeader.header = br.ReadInt32()
+                wplHeader.instCount = br.ReadInt32()
                 br.ReadBytes(4)
-                pt.garageCount = br.ReadInt32()
-                pt.ParkedCars = br.ReadInt32()
+                wplHeader.garageCount = br.ReadInt32()
+                wplHeader.ParkedCars = br.ReadInt32()
                 br.ReadBytes(48) ' this skips the "0"s (not used?)
                 If SEARCH_WPL_SECTION = WPLSections.Inst Or INIT_BLOK_DATABASE = True Then ' distance value check only on INST section
                     ' Each INST record is 48 bytes: seven singles and five Int32s. With
                     ' instCount = 3 the loop stops at offset 68 + 144 = 212.
-                    While br.BaseStream.Position < 68 + 48 * pt.instCount ' first section of binary wpl is INST array
+                    While br.BaseStream.Position < 68 + 48 * wplHeader.instCount ' first section of binary wpl is INST array
                         Dim rowstmp As New Instance
                         rowstmp.PositionX = br.ReadSingle()
                         rowstmp.PositionY = br.ReadSingle()
@@ -205,8 +205,8 @@ Module WPL_Search
                     ' Garages are 48 bytes each and are skipped. Parked cars are 56 bytes
                     ' each: six singles and eight Int32s. With 3 INST records and 1 garage
                     ' they start at 68 + 144 + 48 = 260.
-                    br.BaseStream.Position = 68 + 48 * pt.instCount + 48 * pt.garageCount ' go to Parked CARS data in wpl file
-                    While (br.BaseStream.Position < 68 + 48 * pt.instCount + 48 * pt.garageCount + 56 * pt.ParkedCars)
+                    br.BaseStream.Position = 68 + 48 * wplHeader.instCount + 48 * wplHeader.garageCount ' go to Parked CARS data in wpl file
+                    While (br.BaseStream.Position < 68 + 48 * wplHeader.instCount + 48 * wplHeader.garageCount + 56 * wplHeader.ParkedCars)
                         Dim tmpParked As New WPL_ParkedCars.ParkedCars
                         tmpParked.PositionX = br.ReadSingle()
                         tmpParked.PositionY = br.ReadSingle()
