@@ -97,28 +97,25 @@ Public Class CEntity
     End Enum
 
 
-    ''' <summary>
-    ''' &amp;H1F0 is the same field as EntityOffset.EntityHealth.
-    ''' </summary>
     Public Property Health() As Single
         Get
-            Return GetFloat(&H1F0, getAddress())
+            Return GetFloat(EntityOffset.EntityHealth, getAddress())
         End Get
 
         Set(ByVal val As Single)
-            SetFloat(&H1F0, getAddress(), val)
+            SetFloat(EntityOffset.EntityHealth, getAddress(), val)
         End Set
     End Property
 
     Public ReadOnly Property CollidedEntity() As Integer
         Get
-            Return GetInt(&H154, getAddress())
+            Return GetInt(EntityOffset.LastCollidedEntity, getAddress())
         End Get
     End Property
 
     Public ReadOnly Property DamagedEntity() As Integer
         Get
-            Return GetInt(&H1E4, getAddress())
+            Return GetInt(EntityOffset.LastDamagedEntity, getAddress())
         End Get
     End Property
 
@@ -128,15 +125,15 @@ Public Class CEntity
     ''' </summary>
     Public ReadOnly Property DamagedWeapon() As Weapon
         Get
-            Return GetInt(&H1EC, getAddress())
+            Return GetInt(EntityOffset.LastDamagedWeapon, getAddress())
         End Get
     End Property
 
     Public ReadOnly Property CollistionVector() As Vector3
         Get
-            Dim vecX As Single = GetFloat(&H190, getAddress())
-            Dim vecY As Single = GetFloat(&H194, getAddress())
-            Dim vecZ As Single = GetFloat(&H198, getAddress())
+            Dim vecX As Single = GetFloat(EntityOffset.LastDamageVectorX, getAddress())
+            Dim vecY As Single = GetFloat(EntityOffset.LastDamageVectorY, getAddress())
+            Dim vecZ As Single = GetFloat(EntityOffset.LastDamageVectorZ, getAddress())
 
             Dim vec As New Vector3(vecX, vecY, vecZ)
             Return vec
@@ -146,7 +143,7 @@ Public Class CEntity
 
     Public ReadOnly Property ClassType() As EntityType
         Get
-            Return GetByte(&H28, getAddress())
+            Return GetByte(EntityOffset.EntityType, getAddress())
         End Get
     End Property
 

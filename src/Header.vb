@@ -44,19 +44,17 @@ Module WPL_Interior
     End Function
     Public Function getInteriorPosition(ID As Integer) As GTA.Vector3
         Dim addr As Integer = getInteriorAddress(ID)
-        ' These are three consecutive 4-byte floats at 0x10, 0x14 and 0x18, matching
-        ' PositionX/Y/Z.
-        Dim xx As Single = Functions.GetFloat(&H10, addr)
-        Dim yy As Single = Functions.GetFloat(&H10 + 4, addr)
-        Dim zz As Single = Functions.GetFloat(&H10 + 8, addr)
+        Dim xx As Single = Functions.GetFloat(InteriorStruct.PositionX, addr)
+        Dim yy As Single = Functions.GetFloat(InteriorStruct.PositionY, addr)
+        Dim zz As Single = Functions.GetFloat(InteriorStruct.PositionZ, addr)
 
         Return New GTA.Vector3(xx, yy, zz)
     End Function
     Public Function getInteriorOffset(ID As Integer, pos As GTA.Vector3) As GTA.Vector3
         Dim addr As Integer = getInteriorAddress(ID)
-        Dim xx As Single = Functions.GetFloat(&H10, addr)
-        Dim yy As Single = Functions.GetFloat(&H10 + 4, addr)
-        Dim zz As Single = Functions.GetFloat(&H10 + 8, addr)
+        Dim xx As Single = Functions.GetFloat(InteriorStruct.PositionX, addr)
+        Dim yy As Single = Functions.GetFloat(InteriorStruct.PositionY, addr)
+        Dim zz As Single = Functions.GetFloat(InteriorStruct.PositionZ, addr)
 
         ' The result is relative to the interior origin. Example: pos (110,205,30) minus origin
         ' (100,200,10) gives (10,5,20).

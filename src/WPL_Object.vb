@@ -126,7 +126,7 @@ Public Module WPL_Object
             Native.Function.Call("ADD_OBJECT_TO_INTERIOR_ROOM_BY_KEY", TEMP_OBJ, interiorplace)
             Native.Function.Call("GET_INTERIOR_AT_COORDS", TEMP_OBJ.Position.X, TEMP_OBJ.Position.Y, TEMP_OBJ.Position.Z, ActualInteriorPTR)
             ActualInteriorAddress = getInteriorAddress(ActualInteriorPTR.Value)
-            interiorNameHash = MemBiter.Functions.GetInt(316, ActualInteriorAddress)
+            interiorNameHash = MemBiter.Functions.GetInt(InteriorStruct.InteriorHash, ActualInteriorAddress)
             ActualInteriorName = MLOHashToString(interiorNameHash)
             If ActualInteriorName <> "" Then
                 Game.Console.Print("INTERIOR NAME: : " & ActualInteriorName)
@@ -458,9 +458,9 @@ Public Module WPL_Object
         yaw2 = PitchBL.DistanceTo(yawR)
         pitch2 = PitchBL.DistanceTo(PitchBR)
         l = PitchBR.DistanceTo(yawR)
-        ' 57.29578 is 180/pi, which turns the radians result into degrees for Rotation.
-        yL = (((getAngleBetweenAB(pitchR, pitchFront, pitchTop)))) * 57.29578F
-        yR = (((getAngleBetweenAB(yaw2, pitch2, l))) * 57.29578F)
+        ' Rad2Deg turns the radians result into degrees for Rotation.
+        yL = (((getAngleBetweenAB(pitchR, pitchFront, pitchTop)))) * Rad2Deg
+        yR = (((getAngleBetweenAB(yaw2, pitch2, l))) * Rad2Deg)
         ' The back/front pair drives the X rotation and the side pair drives Y. Z is kept, so
         ' grounding never changes the facing.
         OBJECTS(id).Rotation = New Vector3((yR * yR2), (yL * yL2), OBJECTS(id).Rotation.Z)
