@@ -46,19 +46,15 @@ Module Common
     End Function
 
     Function getPhoneRenderID() As Integer
-        Dim retval As Integer
         Dim int2 As New GTA.Native.Pointer(GetType(Integer))
         Native.Function.Call("GET_MOBILE_PHONE_RENDER_ID", int2)
-        retval = Integer.Parse(int2.Value)
-        Return retval
+        Return int2.Value
     End Function
 
     Function getScriptRenderID() As Integer
-        Dim retval As Integer
         Dim int2 As New GTA.Native.Pointer(GetType(Integer))
         Native.Function.Call("GET_SCRIPT_RENDER_ID", int2)
-        retval = Integer.Parse(int2.Value)
-        Return retval
+        Return int2.Value
     End Function
 
     Function getTimerA() As Integer

@@ -20,8 +20,7 @@ Public Class Debugger : Inherits Script
             Directory.CreateDirectory(Game.InstallFolder & "\scripts\placement\debugger\")
         End If
 
-        Dim datetime_ As DateTime = DateTime.Now
-        Dim time_ As String = datetime_.ToString("yyyy:MM:dd:HH:mm:ss")
+        Dim time_ As String = DateTime.Now.ToString("yyyy:MM:dd:HH:mm:ss")
         Dim msg As String = ""
 
         ' The first parameter is left out of the message, so "bug a b c" gives " b c".
@@ -31,10 +30,7 @@ Public Class Debugger : Inherits Script
             Next
         End If
 
-        Dim Array() As String
-        ReDim Array(0)
-        Array(0) = CURRENT_AUTHOR & ", " & time_ & ", " & msg
-        File.AppendAllLines(Game.InstallFolder & "\scripts\placement\debugger\debug.txt", Array)
+        File.AppendAllLines(Game.InstallFolder & "\scripts\placement\debugger\debug.txt", {CURRENT_AUTHOR & ", " & time_ & ", " & msg})
 
         Game.Console.Print("Bug successfully written to debugger folder")
     End Sub

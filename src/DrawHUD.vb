@@ -31,7 +31,6 @@ Module DrawHUD
             SoundIndex = 0
         End If
         If SoundIndex <> -1 Then
-            Dim coords = Game.LocalPlayer.Character.Position
             ' An empty sound name falls back to the headlamp click.
             If sound = "" Then
                 If Game.LocalPlayer.Character.isSittingInVehicle() Then

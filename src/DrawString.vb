@@ -93,8 +93,7 @@ Public Class DrawString
 
     Public Sub DrawText()
         Dim width As New Pointer(GetType(Integer))
-        Dim pos As New PointF(CSng(PositionX), CSng(PositionY))
-        Dim sctopc As Vector2 = ScreenPositionToScreenPercent(CInt(pos.X), CInt(pos.Y))
+        Dim screenPosition As Vector2 = ScreenPositionToScreenPercent(PositionX, PositionY)
         ' The text style calls come before the width query and the display call, so both use
         ' this font and scale.
         [Function].Call("SET_TEXT_FONT", Font)
@@ -122,26 +121,23 @@ Public Class DrawString
         ' uncentred text left by half its width.
         Dim textWidth As Single = [Function].Call(Of Single)("GET_STRING_WIDTH_WITH_STRING", New Parameter() {"STRING", Text})
         If Background Then
-            Dim sctopc2 As Vector2 = ScreenPositionToScreenPercent(PositionX, PositionY)
             ' Text must not be Nothing when Background is on. The '~' segment count plus one
             ' sets the downward offset, so "a~n~b" gives 4.
             Dim segments As Integer = Text.Split(New Char() {"~"c}).Count() + 1
             ' A set Rectangle is in thousandths of the screen, so a width of 200 becomes 0.2.
             If Rectangle.Width > 0.0F Then
-                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 75.0F) * segments, Rectangle.Width / 1000.0F, Rectangle.Height / 1000.0F, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
+                [Function].Call("DRAW_RECT", screenPosition.X, screenPosition.Y + (TextScaleHeight / 75.0F) * segments, Rectangle.Width / 1000.0F, Rectangle.Height / 1000.0F, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
             Else
                 ' Without a Rectangle, the box is the text width plus 2% plus 0.05, and its
                 ' height scales with LineCount. A LineCount of 0 gives a box with no height.
-                [Function].Call("DRAW_RECT", sctopc2.X, sctopc2.Y + (TextScaleHeight / 100.0F) * segments, textWidth + textWidth / 100.0F * 2.0F + 0.05, TextScaleHeight / 6.0F * LineCount, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
+                [Function].Call("DRAW_RECT", screenPosition.X, screenPosition.Y + (TextScaleHeight / 100.0F) * segments, textWidth + textWidth / 100.0F * 2.0F + 0.05, TextScaleHeight / 6.0F * LineCount, CInt(BackColor.R), CInt(BackColor.G), CInt(BackColor.B), CInt(BackColor.A))
             End If
         End If
 
         If CentreText Then
-            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", sctopc.X, sctopc.Y, "STRING", Text)
+            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", screenPosition.X, screenPosition.Y, "STRING", Text)
         Else
-            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", sctopc.X - (textWidth / 2.0F), sctopc.Y, "STRING", Text)
+            [Function].Call("DISPLAY_TEXT_WITH_LITERAL_STRING", screenPosition.X - (textWidth / 2.0F), screenPosition.Y, "STRING", Text)
         End If
-        pos = Nothing
-        sctopc = Nothing
     End Sub
 End Class

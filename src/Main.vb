@@ -4,7 +4,6 @@ Imports System.Windows.Forms
 Imports System.Drawing
 Imports MemBiter
 Imports System.IO
-Imports GTAVector
 
 
 ''' <summary>
@@ -237,9 +236,8 @@ Public Class Main
         'prepare IPL
         Dim ix As Integer = 0
 
-        Dim oldDate As DateTime = DateTime.Now
         ' HH is the 24-hour clock.
-        Dim timestamp As String = oldDate.ToString("yyyy:MM:dd:HH:mm:ss")
+        Dim timestamp As String = DateTime.Now.ToString("yyyy:MM:dd:HH:mm:ss")
 
 
         Dim blokString As String = ""
@@ -268,8 +266,6 @@ Public Class Main
                 ' The quaternion comes back through four pointers. The main file writes x, y and z
                 ' negated, while the interior line below writes them unnegated.
                 [Function].Call("GET_OBJECT_QUATERNION", o, x, y, z, w)
-                Dim quat As Quaternion = New Quaternion(x, y, z, w)
-
                 File.AppendAllLines(Game.InstallFolder & "\scripts\placement\" & WPL_InOut.FILE_NAME, {WPL_Editor.MODELS(ix) & "," & o.Position.X & "," & o.Position.Y & "," & o.Position.Z & "," & -x.Value & "," & -y.Value & "," & -z.Value & "," & w.Value})
 
                 ' INTERIOR_OFFSETS may be shorter than OBJECTS, so the index is bounds-checked

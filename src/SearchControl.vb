@@ -119,7 +119,6 @@ Public Class SearchControl
                 End If
 
                 INIT_BLOK_DATABASE = False
-                INIT_BLOK_DATABASE = False
             End If
         End If
     End Sub

@@ -95,7 +95,6 @@ Module WPL_BLOK
         ' and bottom ones, so a point on the far edge is outside.
         Dim dataarea As New Rectangle(datap1.X, datap1.Y, datap3.X - datap1.X, datap3.Y - datap1.Y)
         Dim dIN As Boolean = dataarea.Contains(CInt(Pos.X), CInt(Pos.Y))
-        Dim dataint As Integer = 0
         If dIN = False Then
             Return False
         End If

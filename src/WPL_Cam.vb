@@ -126,12 +126,7 @@ Module WPL_Cam
 
             WEB_CAM = New Camera
             WEB_CAM.Rotation = ROTATION
-            Dim tPos As Vector3 = Game.LocalPlayer.Character.Position
-            If Game.LocalPlayer.Character.isSittingInVehicle = True Then
-                tPos = Game.LocalPlayer.Character.CurrentVehicle.Position
-            End If
-            tPos = Game.CurrentCamera.Position
-            WEB_CAM.Position = tPos
+            WEB_CAM.Position = Game.CurrentCamera.Position
             WEB_CAM.Rotation = Game.CurrentCamera.Rotation
             EDITED_POS = PLAYER_POS
         End If
@@ -147,12 +142,7 @@ Module WPL_Cam
             ' The camera is moved to the game camera only when SELECTED equals OBJECTS.Count;
             ' otherwise it keeps its last position.
             If OBJECTS.Count = SELECTED Then
-                Dim tPos As Vector3 = Game.LocalPlayer.Character.Position
-                If Game.LocalPlayer.Character.isSittingInVehicle = True Then
-                    tPos = Game.LocalPlayer.Character.CurrentVehicle.Position
-                End If
-                tPos = Game.CurrentCamera.Position
-                WEB_CAM.Position = tPos
+                WEB_CAM.Position = Game.CurrentCamera.Position
                 WEB_CAM.Rotation = Game.CurrentCamera.Rotation
             End If
 

@@ -121,8 +121,6 @@ Module WPL_Commands
             ' during placement or when the list is empty.
             STARTED_MOVE = False
             THROWN = False
-            If OBJECTS.Count > SELECTED And EDITING_ADD_NEW Then
-            End If
             If NEW_POINT Then Return
             If OBJECTS.Count = 0 Then Return
             If Not Game.Exists(OBJECTS.Item(SELECTED)) Then Return
@@ -566,7 +564,6 @@ Module WPL_Commands
 
         If Not CAM_EDIT_POS Then
             Dim _size As Single
-            Dim _dense As Integer
             If Game.isKeyPressed(KEY_NEW_POINT) Then
 
                 _size = 0.5
@@ -621,11 +618,8 @@ Module WPL_Commands
                         If WEB_CAM.isActive Then
                             Dim _distance As Single = 0.0F
 
-                            Dim _cameraPos As Vector3 = Game.CurrentCamera.Position
                             Dim _tempFinalPos As Vector3
                             Dim _waterHeight As Pointer = New Pointer(GetType(Single))
-                            Dim _x As Pointer = New Pointer(GetType(Single))
-                            Dim _y As Pointer = New Pointer(GetType(Single))
                             [Function].Call("GET_WATER_HEIGHT", Game.CurrentCamera.Position.X, Game.CurrentCamera.Position.Y, Game.CurrentCamera.Position.Z, _waterHeight)
                             ' Water under the camera only prints a hint; the search still runs.
                             If _waterHeight.Value <> 0 Then
@@ -695,24 +689,11 @@ Module WPL_Commands
                     mouseMovementAndStuff()
                 End If
 
-                EDITED_POS = EDITED_POS
-
                 If NEW_POS_TO_GROUND Then
                     EDITED_POS = EDITED_POS.ToGround()
 
                 End If
                 [Function].Call("DRAW_CHECKPOINT", EDITED_POS.X, EDITED_POS.Y, EDITED_POS.Z, _size, 200, 30, 255)
-
-                _dense = BRUSH_DENSITY
-
-                If _dense > 255 Then
-                    _dense = 255
-                End If
-
-                If _dense < 0 Then
-                    _dense = 0
-                End If
-                _dense = 255 - _dense
 
                 If BRUSH_ON And Game.isKeyPressed(Keys.W) Then
                     ' The brush outline appears under the same W and BRUSH_ON condition that
@@ -722,10 +703,6 @@ Module WPL_Commands
                 End If
 
             Else
-
-                If Not CAM_EDIT_POS And Not WPL_HUD.MENU_ON And Not Game.isKeyPressed(Keys.Y) And Not Game.isKeyPressed(Keys.H) And Not Game.isKeyPressed(Keys.Q) Then
-
-                End If
                 ' Releasing the key clears NEW_POINT, so the next press searches for ground again.
                 NEW_POINT = False
 

@@ -32,7 +32,7 @@ Public Class WPL_Graphics : Inherits Script
 
 
                 [Function].Call("DRAW_CHECKPOINT", OBJECTS(index).Position.X, OBJECTS(index).Position.Y, OBJECTS(index).Position.Z, _
-                         size, CType(255, Integer), CType(255, Integer), CType(255, Integer))
+                         size, 255, 255, 255)
 
             End If
 
@@ -81,13 +81,13 @@ Public Class WPL_Graphics : Inherits Script
         If LOADED_BLOKS.Count > BLOK_CURRENT And DRAW_SPHERE Then 'just draw blok
             Dim z As Single = Game.CurrentCamera.Position.Z
             [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X1, LOADED_BLOKS(BLOK_CURRENT).Y1, z / 1.5, 15.0F, _
-                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+                     255, 10, 10)
             [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X2, LOADED_BLOKS(BLOK_CURRENT).Y2, z / 1.5, 15.0F, _
-                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+                     255, 10, 10)
             [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X3, LOADED_BLOKS(BLOK_CURRENT).Y3, z / 1.5, 15.0F, _
-                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+                     255, 10, 10)
             [Function].Call("DRAW_CHECKPOINT", LOADED_BLOKS(BLOK_CURRENT).X4, LOADED_BLOKS(BLOK_CURRENT).Y4, z / 1.5, 15.0F, _
-                     CType(255, Integer), CType(10, Integer), CType(10, Integer))
+                     255, 10, 10)
         End If
     End Sub
 End Class

@@ -253,9 +253,6 @@ Module WPL_HUD
         ' Draws only when SELECTED indexes OBJECTS and the parallel lists OBJ_POS and MODELS have
         ' the same length.
         If OBJECTS.Count > SELECTED And OBJ_POS.Count = OBJECTS.Count And MODELS.Count = OBJECTS.Count Then
-            Dim pos As Vector3 = OBJ_POS(SELECTED)
-            Dim Rot, Pos_ As Vector3
-
             ' Ties text scale to the resolution. The reference point is half the width and the
             ' height divided by 1.3, so 1920x1080 gives (960, 831).
             Dim screenpos = DrawString.ScreenPositionToScreenPercent(CInt(Game.Resolution.Width / 2), CInt(Game.Resolution.Height / 1.3))
@@ -272,8 +269,6 @@ Module WPL_HUD
             MODELINFO.TextScaleWidth = screenpos.X / 3
             MODELINFO.TextScaleHeight = screenpos.Y / 3
 
-            Rot = OBJECTS.Item(SELECTED).Rotation
-            Pos_ = OBJECTS.Item(SELECTED).Position
             MODELINFO.Text = "Selected: " & MODELS.Item(SELECTED)
             MODELINFO.DrawText()
         End If

@@ -11,7 +11,6 @@ Module WPL_INIFile
     ''' </summary>
     Public Sub saveAll(filename As String)
         Dim settings As SettingsFile = Nothing
-        Dim keyLoaded As String = ""
 
         settings = SettingsFile.Open(Game.InstallFolder & "\scripts\" & filename & ".ini")
         settings.Load()
@@ -46,7 +45,6 @@ Module WPL_INIFile
     ''' </summary>
     Public Sub loadAll(filename As String)
         Dim settings As SettingsFile = Nothing
-        Dim keyLoaded As String = ""
 
         If File.Exists(Game.InstallFolder & "\scripts\" & filename & ".ini") Then
             settings = SettingsFile.Open(Game.InstallFolder & "\scripts\" & filename & ".ini")
@@ -127,8 +125,7 @@ Module WPL_INIFile
     ''' Returns the Keys enum name, so 65 gives "A". An undefined code gives Nothing.
     ''' </summary>
     Public Function convertKeyCodeToVal(i As Integer) As String
-        Dim StrName As String = System.Enum.GetName(GetType(Windows.Forms.Keys), CType(i, Windows.Forms.Keys))
-        Return StrName
+        Return System.Enum.GetName(GetType(Windows.Forms.Keys), CType(i, Windows.Forms.Keys))
 
     End Function
 End Module

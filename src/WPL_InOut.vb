@@ -96,7 +96,6 @@ Module WPL_InOut
             ' Index and the binary one uses the first item read. Returns "" when nothing is found.
             If File.Exists(Game.InstallFolder & SEARCH_FOLDER & fileName & ".dat") Then
                 Game.Console.Print("loading shadow db")
-                Dim ind As Integer = Index + 3
                 WPL_Dictionary.readBinary(Game.InstallFolder & SEARCH_FOLDER & fileName & ".dat", False, False, Index)
                 If WPL_Dictionary.dItems.Length > 0 Then
                     'the problem here : which one do we need to keep?
@@ -372,7 +371,6 @@ Module WPL_InOut
         ' "." makes Substring throw.
         Dim filenameW As String = filenameS.Substring(0, filenameS.LastIndexOf("."))
         'stream and reading from a file in "binary" mode
-        Dim blokstring As String = ""
         Dim instList As Collection(Of Instance) = New Collection(Of Instance)
         Dim tBLOK As BLOK = New BLOK(0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F)
         Dim recordIndex As Integer = 0
@@ -487,7 +485,7 @@ Module WPL_InOut
                                     Functions.setVisibility(ist.PositionX, ist.PositionY, ist.PositionZ, 1.0F, ist.Hash, 0)
                                     Functions.setCollision(ist.PositionX, ist.PositionY, ist.PositionZ, 1.0F, ist.Hash, 0)
                                     If Not HIDE_ONLY Then
-                                        WPL_Object.addObjectToLoadList(ist.Hash, modelName, tPos, New Quaternion(ist.RotationX, ist.RotationY, ist.RotationZ, ist.RotationW), ist.Unknown1, ist.LOD_Index, ist.Unknown2, CInt(ist.Unknown3))
+                                        WPL_Object.addObjectToLoadList(ist.Hash, modelName, tPos, New Quaternion(ist.RotationX, ist.RotationY, ist.RotationZ, ist.RotationW), ist.Unknown1, ist.LOD_Index, ist.Unknown2, ist.Unknown3)
                                     End If
                                 ElseIf modelName <> "" And GRAB_ONLY = True Then
                                     Dim z As String() = New String() {modelName}
@@ -710,11 +708,9 @@ Module WPL_InOut
     ''' Y2=5, X3=3, Y3=5, X4=3, Y4=2.
     ''' </summary>
     Public Function resizeBLOK(ByVal data As Instance, ByVal tBLOK As BLOK) As BLOK
-        Dim tempBLOK As BLOK = New BLOK(0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0.0F, "")
-
         ' BLOK is a class, so this aliases the argument. The caller's BLOK corners change in place
-        ' and the same object is returned; the BLOK created above is discarded.
-        tempBLOK = tBLOK
+        ' and the same object is returned.
+        Dim tempBLOK As BLOK = tBLOK
 
         If data.PositionX < tempBLOK.X1 Then
             tempBLOK.X1 = data.PositionX
@@ -801,10 +797,9 @@ Module WPL_InOut
             ind += 1
         Next
 
-        Dim dateNow As DateTime = DateTime.Now
         ' Colons keep the date free of commas, so it stays a single field. HH is the 24-hour
         ' clock.
-        Dim dateT As String = dateNow.ToString("yyyy:MM:dd:HH:mm:ss")
+        Dim dateT As String = DateTime.Now.ToString("yyyy:MM:dd:HH:mm:ss")
 
         strBLOK = FILE_NAME & ", " & WPL_Editor.CURRENT_AUTHOR & ", " & dateT & ", 128, 0, unknown" & ControlChars.CrLf
         strBLOK &= "unknown, " & WPL_Editor.CURRENT_AUTHOR & ", " & dateT & ", 7, 0, " _
@@ -1073,7 +1068,6 @@ Module WPL_InOut
             Buffer.BlockCopy(tempInt, 0, wplBytes, 12 + i, 4)
         Next
         Dim j As Integer = 0
-        Dim base As Integer = 0
 
         ' wplHeader.instCount drives this loop, so it must not exceed inst.Count or inst(j) throws.
         While j < wplHeader.instCount
@@ -1107,7 +1101,6 @@ Module WPL_InOut
             tempInt = New Integer(0) {}
             tempInt(0) = ist.Unknown3
             Buffer.BlockCopy(tempInt, 0, wplBytes, 68 + 48 * j + 44, 4)
-            base = 68 + 48 * j + 48
             j += 1
         End While
 

@@ -191,16 +191,9 @@ Module WPL_Mouse
         If Not (Game.IsKeyPressed(KEY_BRUSH)) And Not (Game.IsKeyPressed(KEY_NEW_POINT)) Then
             Dim selfHeading As Single = 0.0
             Dim selfRotation As New Vector3
-            Dim selfQuaternion As New Quaternion
 
             If SEARCH_WPL_SECTION = WPLSections.Inst And OBJECTS.Count > SELECTED Then
                 selfHeading = OBJECTS(SELECTED).Heading
-                selfRotation = RotationToDirection(OBJECTS(SELECTED).Rotation)
-                selfQuaternion = OBJECTS(SELECTED).RotationQuaternion
-
-                Dim rotationVector3 As Vector3 = QuaternionToEuler_new(selfQuaternion)
-                selfRotation = rotationVector3
-
                 ' Rotation continues from the cached temp_rotation entry, so that cache must stay
                 ' in step with the object.
                 selfRotation = temp_rotation(SELECTED)
@@ -224,8 +217,6 @@ Module WPL_Mouse
                         rotate_Up_ = New Vector3(selfRotation.X + ROTATION_ANGLE - 180.0F, 0, 0)
                     End If
                 End If
-
-                Dim oldRotation_ As Vector3 = selfRotation
 
                 selfRotation += rotate_Up_
 
@@ -269,11 +260,6 @@ Module WPL_Mouse
             End If
 
 
-            Dim newRotationVector As New Vector3(selfRotation.X, selfRotation.Y, selfRotation.Z)
-            selfQuaternion = Quaternion.FromRotation(newRotationVector)
-
-            Dim speed_ As Single = 1.0
-
             If SEARCH_WPL_SECTION = WPLSections.Inst And OBJECTS.Count > SELECTED Then
                 If IS_ROT_COMPLETE = False Then 'some rotation
                     If Game.Exists(OBJECTS(SELECTED)) Then
@@ -285,11 +271,6 @@ Module WPL_Mouse
                         TEMP_HEAD(SELECTED) = OBJECTS(SELECTED).Heading
 
                         [Function].Call("SET_OBJECT_ROTATION", OBJECTS(SELECTED), selfRotation.X, selfRotation.Y, selfRotation.Z)
-
-                        speed_ = OBJECTS(SELECTED).Model.GetDimensions.Y
-                        If OBJECTS(SELECTED).Model.GetDimensions.X > speed_ Then
-                            speed_ = OBJECTS(SELECTED).Model.GetDimensions.X
-                        End If
 
                         IS_ROT_COMPLETE = True
                     Else

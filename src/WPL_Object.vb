@@ -145,10 +145,7 @@ Public Module WPL_Object
 
     Public Function addObject(Optional Position As GTAVector.GTAVector3 = Nothing, Optional Rotation As Quaternion = Nothing, Optional modelHash As Integer = 0, Optional Name As String = "") As Boolean
         Dim retVal As Boolean = False
-        Dim tWidth As Pointer
-        Dim tCoook As Vector3
         If Name = "" Then Name = OBJ_MODEL
-        tWidth = New Native.Pointer(GetType(Integer))
         If Position IsNot Nothing And modelHash = 0 Then
             TEMP_OBJ = GTA.World.CreateObject(OBJ_MODEL, New Vector3(Position.X, Position.Y, Position.Z))
         ElseIf Position Is Nothing And modelHash = 0 Then
@@ -172,11 +169,6 @@ Public Module WPL_Object
 
         printDebugMsg("TRYING TO CREATE MODEL: " & Name & " : " & modelHash)
         If Game.Exists(TEMP_OBJ) Then
-            If TELEPORT_TO_IPL Then
-                tCoook = Game.CurrentCamera.Position
-                If tCoook.DistanceTo(TEMP_OBJ.Position) < 10 Then
-                End If
-            End If
             If Position IsNot Nothing Then
                 LOADED_OFFSETS.Add(New GTAVector.GTAVector3(Position.X, Position.Y, Position.Z))
             Else
@@ -326,7 +318,6 @@ Public Module WPL_Object
         ' longer than OBJ_POS is refused.
         If SELECTED_OBJECTS.Count <= 1 Then Return
         If SELECTED_OBJECTS.Count > OBJ_POS.Count Then Return
-        Dim counter As Integer = 0
         For Each selID In SELECTED_OBJECTS
             If OBJ_POS.Count > selID Then
                 If Game.Exists(OBJECTS(selID)) Then
@@ -367,7 +358,6 @@ Public Module WPL_Object
                         If b.Value <> 1 Then
                             If Game.isKeyPressed(KEY_NEW_POINT) Then
                                 push = OBJECTS(selID).Position - EDITED_POS
-                                push = OBJECTS(selID).Position - EDITED_POS
                                 ' The vector from EDITED_POS is scaled by PUSH_POWER over its own
                                 ' length. After negating and dividing by 10, this becomes a pull
                                 ' toward EDITED_POS of size PUSH_POWER/10 at any distance.
@@ -382,7 +372,6 @@ Public Module WPL_Object
                     Game.Console.Print("DOES NOT EXIST")
                 End If
             End If
-            counter += 1
         Next
 
     End Sub
@@ -393,8 +382,6 @@ Public Module WPL_Object
         Dim pitchFront As Single
         Dim pitchTop As Single
         Dim pitchR As Single
-        Dim excounter As Integer = 0
-        Dim uncheckID As Integer = id
         ' Collision stays off while the ground probes run and is turned back on only at the end.
         OBJECTS(id).Collision = False
         OBJ_POS(id) = OBJECTS(id).Position

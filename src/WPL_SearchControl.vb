@@ -131,7 +131,6 @@ Public Class WPL_SearchControl
                 LOADED_BLOKS.Clear()
                 loadWorldPlacements()
                 INIT_BLOK_DATABASE = False
-                INIT_BLOK_DATABASE = False
 
 
             End If
