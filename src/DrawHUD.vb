@@ -83,20 +83,20 @@ Module DrawHUD
                 IS_DRAW_COMPLETE = False
                 ' Text fades 5 per frame and the background 10. From 200 the text takes 40 frames,
                 ' and from 155 the background clamps to 0 after 16.
-                Dim r As Integer = (HUD.ForeColor.A - 5)
-                Dim r1 As Integer = (HUD.BackColor.A - 10)
-                If r < 0 Then
-                    r = 0
+                Dim foreAlpha As Integer = (HUD.ForeColor.A - 5)
+                Dim backAlpha As Integer = (HUD.BackColor.A - 10)
+                If foreAlpha < 0 Then
+                    foreAlpha = 0
                 End If
-                If r1 < 0 Then
-                    r1 = 0
+                If backAlpha < 0 Then
+                    backAlpha = 0
                 End If
                 ' Once the text is invisible, the background is cleared with it.
-                If r = 0 Then
-                    r1 = 0
+                If foreAlpha = 0 Then
+                    backAlpha = 0
                 End If
-                HUD.BackColor = Color.FromArgb(r1, HUD.BackColor.R, HUD.BackColor.G, HUD.BackColor.B)
-                HUD.ForeColor = Color.FromArgb(r, HUD.ForeColor.R, HUD.ForeColor.G, HUD.ForeColor.B)
+                HUD.BackColor = Color.FromArgb(backAlpha, HUD.BackColor.R, HUD.BackColor.G, HUD.BackColor.B)
+                HUD.ForeColor = Color.FromArgb(foreAlpha, HUD.ForeColor.R, HUD.ForeColor.G, HUD.ForeColor.B)
                 HUD.DrawText()
 
 

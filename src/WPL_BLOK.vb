@@ -63,39 +63,39 @@ Module WPL_BLOK
     ''' Only X and Y are tested; the corners take Pos.Z, so height never matters.
     ''' </summary>
     Public Function checkBLOKArea(ByVal tB As BLOK, ByVal Pos As GTAVector.GTAVector3) As Boolean
-        Dim datap1 As New Vector3(tB.X1, tB.Y1, Pos.Z)
-        Dim datap2 As New Vector3(tB.X2, tB.Y2, Pos.Z)
-        Dim datap3 As New Vector3(tB.X3, tB.Y3, Pos.Z)
-        Dim datap4 As New Vector3(tB.X4, tB.Y4, Pos.Z)
+        Dim corner1 As New Vector3(tB.X1, tB.Y1, Pos.Z)
+        Dim corner2 As New Vector3(tB.X2, tB.Y2, Pos.Z)
+        Dim corner3 As New Vector3(tB.X3, tB.Y3, Pos.Z)
+        Dim corner4 As New Vector3(tB.X4, tB.Y4, Pos.Z)
 
         Dim SwapH As Vector3
         Dim SwapV As Vector3
 
-        ' For corners laid out by setBLOKPos, these two swaps leave datap1 at the smallest X and Y
-        ' and datap3 at the largest, so width and height are not negative.
-        If datap1.Y > datap3.Y Then 'horizontal swap
-            SwapH = datap1
-            SwapV = datap3
-            datap1 = datap4
-            datap3 = datap2
-            datap4 = SwapH
-            datap2 = SwapV
+        ' For corners laid out by setBLOKPos, these two swaps leave corner1 at the smallest X and Y
+        ' and corner3 at the largest, so width and height are not negative.
+        If corner1.Y > corner3.Y Then 'horizontal swap
+            SwapH = corner1
+            SwapV = corner3
+            corner1 = corner4
+            corner3 = corner2
+            corner4 = SwapH
+            corner2 = SwapV
         End If
 
-        If datap3.X < datap1.X Then 'vertical swap
-            SwapH = datap1
-            SwapV = datap3
-            datap1 = datap2
-            datap3 = datap4
-            datap2 = SwapH
-            datap4 = SwapV
+        If corner3.X < corner1.X Then 'vertical swap
+            SwapH = corner1
+            SwapV = corner3
+            corner1 = corner2
+            corner3 = corner4
+            corner2 = SwapH
+            corner4 = SwapV
         End If
 
         ' Rectangle holds integers and Contains counts the left and top edges but not the right
         ' and bottom ones, so a point on the far edge is outside.
-        Dim dataarea As New Rectangle(datap1.X, datap1.Y, datap3.X - datap1.X, datap3.Y - datap1.Y)
-        Dim dIN As Boolean = dataarea.Contains(CInt(Pos.X), CInt(Pos.Y))
-        If dIN = False Then
+        Dim area As New Rectangle(corner1.X, corner1.Y, corner3.X - corner1.X, corner3.Y - corner1.Y)
+        Dim isInside As Boolean = area.Contains(CInt(Pos.X), CInt(Pos.Y))
+        If isInside = False Then
             Return False
         End If
         Return True

@@ -305,13 +305,13 @@ Module WPL_InOut
         ' the camera.
         If SEARCH_AREA_ONLY And Not INIT_BLOK_DATABASE Then
             Dim posNorm As GTAVector.GTAVector3 = New GTAVector.GTAVector3(Game.CurrentCamera.Position.X, Game.CurrentCamera.Position.Y, Game.CurrentCamera.Position.Z)
-            Dim searchableplacelsit As Collection(Of String) = getPlacementsInArea(posNorm)
+            Dim searchablePlaceList As Collection(Of String) = getPlacementsInArea(posNorm)
 
             ' With no matches, ReDim to -1 yields an empty array, so files is emptied before the
             ' early exit.
-            ReDim files(searchableplacelsit.Count - 1)
-            searchableplacelsit.CopyTo(files, 0)
-            If searchableplacelsit.Count = 0 Then
+            ReDim files(searchablePlaceList.Count - 1)
+            searchablePlaceList.CopyTo(files, 0)
+            If searchablePlaceList.Count = 0 Then
                 Game.Console.Print("NO AREAS EXIST HERE")
                 Exit Sub
             End If
