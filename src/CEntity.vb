@@ -43,7 +43,7 @@ Public Class CEntity
 
     Public ReadOnly Property ModelIndex() As Integer
         Get
-            Return GetInt(getAddress(), &H2E)
+            Return GetInt(getAddress(), EntityOffset.ModelID)
         End Get
     End Property
 

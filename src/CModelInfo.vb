@@ -74,8 +74,8 @@ Public Class CModelInfo
         If Not Game.Exists(o) Then Return 0
         Dim bytes As Byte()
 
-        Dim d1 As Byte = GetByte(&H2E, CType(o, GTA.base.iAddressableObject).MemoryAddress)
-        Dim d2 As Byte = GetByte(&H2F, CType(o, GTA.base.iAddressableObject).MemoryAddress)
+        Dim d1 As Byte = GetByte(CEntity.EntityOffset.ModelID, CType(o, GTA.base.iAddressableObject).MemoryAddress)
+        Dim d2 As Byte = GetByte(CEntity.EntityOffset.ModelID + 1, CType(o, GTA.base.iAddressableObject).MemoryAddress)
 
         Dim ims As Integer()
 
